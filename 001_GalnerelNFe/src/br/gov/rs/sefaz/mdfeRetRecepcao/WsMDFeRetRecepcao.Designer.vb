@@ -1,0 +1,173 @@
+Option Strict Off
+Option Explicit On
+
+Namespace br.gov.rs.sefaz.mdfeRetRecepcao
+    
+    <System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.17929"),  _
+     System.Web.Services.WebServiceBindingAttribute(Name:="MDFeRetRecepcaoSoap12", [Namespace]:="http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRetRecepcao"),  _
+     System.ComponentModel.DesignerCategoryAttribute("code")>  _
+    Public Class MDFeRetRecepcao
+        Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
+        
+        Private mdfeCabecMsgValueField As mdfeCabecMsg
+        
+        Private mdfeRetRecepcaoOperationCompleted As System.Threading.SendOrPostCallback
+        
+        Private useDefaultCredentialsSetExplicitly As Boolean
+        
+        Public Sub New()
+            MyBase.New
+            Me.SoapVersion = System.Web.Services.Protocols.SoapProtocolVersion.Soap12
+            Me.Url = Global.Galnerel.NFe.My.MySettings.Default.Galnerel_NFe_br_gov_rs_sefaz_mdfeRetRecepcao_MDFeRetRecepcao
+            If (Me.IsLocalFileSystemWebService(Me.Url) = true) Then
+                Me.UseDefaultCredentials = true
+                Me.useDefaultCredentialsSetExplicitly = false
+            Else
+                Me.useDefaultCredentialsSetExplicitly = true
+            End If
+        End Sub
+        
+        Public Property mdfeCabecMsgValue() As mdfeCabecMsg
+            Get
+                Return Me.mdfeCabecMsgValueField
+            End Get
+            Set
+                Me.mdfeCabecMsgValueField = value
+            End Set
+        End Property
+        
+        Public Shadows Property Url() As String
+            Get
+                Return MyBase.Url
+            End Get
+            Set
+                If (((Me.IsLocalFileSystemWebService(MyBase.Url) = true)  _
+                            AndAlso (Me.useDefaultCredentialsSetExplicitly = false))  _
+                            AndAlso (Me.IsLocalFileSystemWebService(value) = false)) Then
+                    MyBase.UseDefaultCredentials = false
+                End If
+                MyBase.Url = value
+            End Set
+        End Property
+        
+        Public Shadows Property UseDefaultCredentials() As Boolean
+            Get
+                Return MyBase.UseDefaultCredentials
+            End Get
+            Set
+                MyBase.UseDefaultCredentials = value
+                Me.useDefaultCredentialsSetExplicitly = true
+            End Set
+        End Property
+        
+        Public Event mdfeRetRecepcaoCompleted As mdfeRetRecepcaoCompletedEventHandler
+        
+        <System.Web.Services.Protocols.SoapHeaderAttribute("mdfeCabecMsgValue", Direction:=System.Web.Services.Protocols.SoapHeaderDirection.InOut),  _
+         System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRetRecepcao/mdfeRetRecepcao", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Bare)>  _
+        Public Function mdfeRetRecepcao(<System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRetRecepcao")> ByVal mdfeDadosMsg As System.Xml.XmlNode) As <System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRetRecepcao")> System.Xml.XmlNode
+            Dim results() As Object = Me.Invoke("mdfeRetRecepcao", New Object() {mdfeDadosMsg})
+            Return CType(results(0),System.Xml.XmlNode)
+        End Function
+        
+        Public Overloads Sub mdfeRetRecepcaoAsync(ByVal mdfeDadosMsg As System.Xml.XmlNode)
+            Me.mdfeRetRecepcaoAsync(mdfeDadosMsg, Nothing)
+        End Sub
+        
+        Public Overloads Sub mdfeRetRecepcaoAsync(ByVal mdfeDadosMsg As System.Xml.XmlNode, ByVal userState As Object)
+            If (Me.mdfeRetRecepcaoOperationCompleted Is Nothing) Then
+                Me.mdfeRetRecepcaoOperationCompleted = AddressOf Me.OnmdfeRetRecepcaoOperationCompleted
+            End If
+            Me.InvokeAsync("mdfeRetRecepcao", New Object() {mdfeDadosMsg}, Me.mdfeRetRecepcaoOperationCompleted, userState)
+        End Sub
+        
+        Private Sub OnmdfeRetRecepcaoOperationCompleted(ByVal arg As Object)
+            If (Not (Me.mdfeRetRecepcaoCompletedEvent) Is Nothing) Then
+                Dim invokeArgs As System.Web.Services.Protocols.InvokeCompletedEventArgs = CType(arg,System.Web.Services.Protocols.InvokeCompletedEventArgs)
+                RaiseEvent mdfeRetRecepcaoCompleted(Me, New mdfeRetRecepcaoCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
+            End If
+        End Sub
+        
+        Public Shadows Sub CancelAsync(ByVal userState As Object)
+            MyBase.CancelAsync(userState)
+        End Sub
+        
+        Private Function IsLocalFileSystemWebService(ByVal url As String) As Boolean
+            If ((url Is Nothing)  _
+                        OrElse (url Is String.Empty)) Then
+                Return false
+            End If
+            Dim wsUri As System.Uri = New System.Uri(url)
+            If ((wsUri.Port >= 1024)  _
+                        AndAlso (String.Compare(wsUri.Host, "localHost", System.StringComparison.OrdinalIgnoreCase) = 0)) Then
+                Return true
+            End If
+            Return false
+        End Function
+    End Class
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.0.30319.17929"),  _
+     System.SerializableAttribute(),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRetRecepcao"),  _
+     System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRetRecepcao", IsNullable:=false)>  _
+    Public Class mdfeCabecMsg
+        Inherits System.Web.Services.Protocols.SoapHeader
+        
+        Private cUFField As String
+        
+        Private versaoDadosField As String
+        
+        Private anyAttrField() As System.Xml.XmlAttribute
+        
+        Public Property cUF() As String
+            Get
+                Return Me.cUFField
+            End Get
+            Set
+                Me.cUFField = value
+            End Set
+        End Property
+        
+        Public Property versaoDados() As String
+            Get
+                Return Me.versaoDadosField
+            End Get
+            Set
+                Me.versaoDadosField = value
+            End Set
+        End Property
+        
+        <System.Xml.Serialization.XmlAnyAttributeAttribute()>  _
+        Public Property AnyAttr() As System.Xml.XmlAttribute()
+            Get
+                Return Me.anyAttrField
+            End Get
+            Set
+                Me.anyAttrField = value
+            End Set
+        End Property
+    End Class
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.17929"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code")>  _
+    Public Class mdfeRetRecepcaoCompletedEventArgs
+        Inherits System.ComponentModel.AsyncCompletedEventArgs
+        
+        Private results() As Object
+        
+        Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+            MyBase.New(exception, cancelled, userState)
+            Me.results = results
+        End Sub
+        
+        Public ReadOnly Property Result() As System.Xml.XmlNode
+            Get
+                Me.RaiseExceptionIfNecessary
+                Return CType(Me.results(0),System.Xml.XmlNode)
+            End Get
+        End Property
+    End Class
+End Namespace

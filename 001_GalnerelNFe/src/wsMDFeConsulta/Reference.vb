@@ -1,0 +1,57 @@
+Option Strict Off
+Option Explicit On
+
+Imports System
+Imports System.Web.Services
+Imports System.Web.Services.Protocols
+Imports System.Xml.Serialization
+
+Namespace wsMDFeConsulta
+    
+    ''' <summary>
+    ''' Each MDFe service has its own namespace and its own completion delegate, and the e type
+    ''' always comes from that same namespace.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.17929")>  _
+    Public Delegate Sub mdfeConsultaMDFCompletedEventHandler(ByVal sender As Object, ByVal e As mdfeConsultaMDFCompletedEventArgs)
+    
+End Namespace
+
+Namespace wsMDFeConsultaNaoEncerrados
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.17929")>  _
+    Public Delegate Sub mdfeConsNaoEncCompletedEventHandler(ByVal sender As Object, ByVal e As mdfeConsNaoEncCompletedEventArgs)
+    
+End Namespace
+
+Namespace wsMDFeRecepcao
+    
+    ''' <summary>
+    ''' mdfeRecepcaoLote and mdfeRetRecepcao complete through separate delegates with different args
+    ''' types, so a handler for one cannot be attached to the other.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.17929")>  _
+    Public Delegate Sub mdfeRecepcaoLoteCompletedEventHandler(ByVal sender As Object, ByVal e As mdfeRecepcaoLoteCompletedEventArgs)
+    
+End Namespace
+
+Namespace wsMDFeRecepcaoEvento
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.17929")>  _
+    Public Delegate Sub mdfeRecepcaoEventoCompletedEventHandler(ByVal sender As Object, ByVal e As mdfeRecepcaoEventoCompletedEventArgs)
+    
+End Namespace
+
+Namespace wsMDFeRetRecepcao
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.17929")>  _
+    Public Delegate Sub mdfeRetRecepcaoCompletedEventHandler(ByVal sender As Object, ByVal e As mdfeRetRecepcaoCompletedEventArgs)
+    
+End Namespace
+
+Namespace wsMDFeStatusServico
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.17929")>  _
+    Public Delegate Sub mdfeStatusServicoMDFCompletedEventHandler(ByVal sender As Object, ByVal e As mdfeStatusServicoMDFCompletedEventArgs)
+    
+End Namespace
