@@ -389,9 +389,13 @@ public partial class Integrador : Form
                 directoryInfo.SetAccessControl(directorySecurity);
             }
         }
+        catch (PlatformNotSupportedException)
+        {
+            // The platform has no directory ACL to request (Mono off Windows): the start goes on.
+        }
         catch
         {
-            // Any failure, including a missing right to change the ACL, ends the application.
+            // Any other failure, including a missing right to change the ACL, ends the application.
             IntegradorCertificado.MessageApp.ShowMessageAlert("Não foi possível adquirir a permissão para criar os arquivos utilizados pelo Integrador." + Environment.NewLine + "Tente 'Executar como Administrador' ou colocar o Integrador em outro diretório!");
             Environment.Exit(Globais.SaidaErro);
         }            

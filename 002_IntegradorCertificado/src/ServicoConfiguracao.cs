@@ -94,9 +94,9 @@ public class ServicoConfiguracao
                 noUtilizador["nomeCertificado"].InnerText = u.NomeCertificado;
 
                 noUtilizador.AppendChild(doc.CreateNode(XmlNodeType.Element, "dataHoraVencimento", null));
-                // The date is written with a two-digit year and read back with DateTime.Parse, so
-                // the round trip depends on the current culture reading dd/MM/yy.
-                noUtilizador["dataHoraVencimento"].InnerText = u.DataHoraVencimento.ToString("dd/MM/yy HH:mm:ss");
+                // Read back with DateTime.Parse, so the round trip depends on the current culture
+                // reading dd/MM; the year has four digits, as a two-digit 30 would read as 1930.
+                noUtilizador["dataHoraVencimento"].InnerText = u.DataHoraVencimento.ToString("dd/MM/yyyy HH:mm:ss");
 
                 doc.DocumentElement.AppendChild(noUtilizador);
             }

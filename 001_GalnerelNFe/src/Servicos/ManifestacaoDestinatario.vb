@@ -244,9 +244,9 @@ Public Class ManifestacaoDestinatario
         ws.SoapVersion = SoapProtocolVersion.Soap12
         ' Homologacao goes to the test endpoint. Every other environment value goes to production.
         If Me.TipoAmbiente = Core.TipoAmbiente.Homologacao Then
-            ws.Url = "https://hom.nfe.fazenda.gov.br/RecepcaoEvento/RecepcaoEvento.asmx"
+            ws.Url = My.MySettings.Default.NFeRecepcaoEventoHomologacao
         Else
-            ws.Url = "https://www.nfe.fazenda.gov.br/NFeRecepcaoEvento4/NFeRecepcaoEvento4.asmx"
+            ws.Url = My.MySettings.Default.NFeRecepcaoEventoProducao
         End If
 
         Return ws.nfeRecepcaoEventoNF(xmlEnvio)

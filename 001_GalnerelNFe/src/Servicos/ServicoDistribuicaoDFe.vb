@@ -467,7 +467,7 @@ Namespace Servicos
                 ' Only homologation overrides the address; production keeps the proxy's built-in
                 ' URL.
                 If Me.TipoAmbiente = TipoAmbiente.Homologacao Then
-                    ws.Url = "https://hom.nfe.fazenda.gov.br/NFeDistribuicaoDFe/NFeDistribuicaoDFe.asmx"
+                    ws.Url = My.MySettings.Default.NFeDistribuicaoDFeHomologacao
                 End If
 
                 ws.ClientCertificates.Add(Me.Certificado)

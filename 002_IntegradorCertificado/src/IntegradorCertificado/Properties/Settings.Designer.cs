@@ -96,5 +96,15 @@ namespace IntegradorCertificado.Properties {
                 this["iniciarServicoAutomaticamente"] = value;
             }
         }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.SpecialSettingAttribute(global::System.Configuration.SpecialSetting.WebServiceUrl)]
+        [global::System.Configuration.DefaultSettingValueAttribute("https://dfe-storage.example/RecepcaoPedido.asmx")]
+        public string IntegradorCertificado_WsIntegracaoCertificado_RecepcaoPedido {
+            get {
+                return ((string)(this["IntegradorCertificado_WsIntegracaoCertificado_RecepcaoPedido"]));
+            }
+        }
     }
 }

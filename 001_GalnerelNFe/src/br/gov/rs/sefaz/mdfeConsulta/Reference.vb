@@ -8,7 +8,7 @@ Imports System.Web.Services
 Imports System.Web.Services.Protocols
 Imports System.Xml.Serialization
 
-Namespace br.gov.rs.sefaz.mdfeConsulta
+Namespace wsMDFeConsulta
     
     ''' <summary>
     ''' Client for the manifest status query. Each call posts one SOAP 1.2 message to the address

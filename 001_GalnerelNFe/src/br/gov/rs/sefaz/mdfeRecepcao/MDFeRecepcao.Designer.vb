@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Namespace br.gov.rs.sefaz.mdfeRecepcao
+Namespace wsMDFeRecepcao
     
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.17929"),  _

@@ -1,0 +1,14 @@
+Imports Galnerel.NFe.Servicos
+
+Public Class Modulo11Testes
+
+    <Fact>
+    Public Sub DigitoVerificadorDaChave()
+        Dim m As New Modulo11
+        ' Soma ponderada com resto 10: dígito 11 - 10 = 1.
+        Assert.Equal(1, m.DigitoVerificador("4119051234567800019555001000000001100000001"))
+        ' Resto 1 (e resto 0) dá dígito 0.
+        Assert.Equal(0, m.DigitoVerificador("4119051234567800019555001000000001100000002"))
+    End Sub
+
+End Class
