@@ -28,7 +28,7 @@ namespace Standins
 
         /// <summary>Escuta em 127.0.0.1:porta; cada pedido é atendido numa thread do pool.
         /// responder recebe o corpo; se lançar, falha (se houver) faz o corpo da resposta 500.</summary>
-        internal static HttpListener Escutar(int porta, string tipo, Func<byte[], string> responder, Func<string, string> falha)
+        public static HttpListener Escutar(int porta, string tipo, Func<byte[], string> responder, Func<string, string> falha)
         {
             var ouvinte = new HttpListener();
             ouvinte.Prefixes.Add($"http://127.0.0.1:{porta}/");

@@ -171,14 +171,8 @@ namespace Standins
             catch (Exception) { return false; }
         }
 
-        /// <summary>44 dígitos e dígito verificador módulo 11 (pesos 2..9 da direita sobre os 43 primeiros).</summary>
-        static bool ChaveValida(string chave)
-        {
-            if (chave == null || !Regex.IsMatch(chave, @"^\d{44}$")) return false;
-            int soma = 0, peso = 2;
-            for (int i = 42; i >= 0; i--) { soma += (chave[i] - '0') * peso; peso = peso == 9 ? 2 : peso + 1; }
-            int resto = soma % 11;
-            return chave[43] - '0' == (resto < 2 ? 0 : 11 - resto);
-        }
+        /// <summary>44 dígitos e dígito verificador módulo 11 sobre os 43 primeiros.</summary>
+        static bool ChaveValida(string chave) =>
+            chave != null && Regex.IsMatch(chave, @"^\d{44}$") && new Galnerel.NFe.Servicos.Modulo11().DigitoVerificador(chave.Substring(0, 43)) == chave[43] - '0';
     }
 }

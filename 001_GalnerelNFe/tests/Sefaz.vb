@@ -1,6 +1,4 @@
 Imports System.Configuration
-Imports System.Text
-Imports System.Threading
 
 ''' <summary>
 ''' O stand-in da SEFAZ em processo, com os endereços de produção da biblioteca apontados para ele.
@@ -36,25 +34,7 @@ Public Class Sefaz
     ''' Um servidor que responde sempre o mesmo corpo SOAP 1.2, para os erros de leitura do retorno.
     ''' </summary>
     Public Shared Function RespostaFixa(porta As Integer, corpo As String) As HttpListener
-        Dim ouvinte As New HttpListener
-        ouvinte.Prefixes.Add("http://127.0.0.1:" & porta & "/")
-        ouvinte.Start()
-        Dim t As New Thread(Sub()
-                                Try
-                                    Do
-                                        Dim c = ouvinte.GetContext()
-                                        c.Request.InputStream.CopyTo(Stream.Null)
-                                        Dim b = Encoding.UTF8.GetBytes("<soap:Envelope xmlns:soap=""http://www.w3.org/2003/05/soap-envelope""><soap:Body>" & corpo & "</soap:Body></soap:Envelope>")
-                                        c.Response.ContentType = "application/soap+xml; charset=utf-8"
-                                        c.Response.OutputStream.Write(b, 0, b.Length)
-                                        c.Response.Close()
-                                    Loop
-                                Catch
-                                End Try
-                            End Sub)
-        t.IsBackground = True
-        t.Start()
-        Return ouvinte
+        Return Standins.Programa.Escutar(porta, "application/soap+xml; charset=utf-8", Function(pedido) "<soap:Envelope xmlns:soap=""http://www.w3.org/2003/05/soap-envelope""><soap:Body>" & corpo & "</soap:Body></soap:Envelope>", Nothing)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
