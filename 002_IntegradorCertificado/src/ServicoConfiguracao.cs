@@ -175,10 +175,10 @@ public class ServicoConfiguracao
                         // A date that fails to parse also throws, and this aborts the whole read.
                         utilizador.DataHoraVencimento = DateTime.Parse(nodeUtilizador["dataHoraVencimento"].InnerText);
                     }
-                    catch
+                    catch (Exception ex)
                     {
                         //Utilizador não foi lido corretamente. Interrompe a leitura.
-                        throw new Exception();
+                        throw new Exception(ex.Message, ex);
                     }
 
                     // Entries read before a failure remain in Globais.Utilizadores, so a read that

@@ -27,8 +27,8 @@ class Globais
     public static int SaidaErro = 1;
 
     /// <summary>
-    /// Failures for each CPF/CNPJ count up and never reset, so the loop stops after 25 failures in
-    /// total, not 25 in a row.
+    /// Failures for each CPF/CNPJ count up until a reply arrives, so the loop stops after 25
+    /// failures in a row.
     /// </summary>
     public static int MaximoTentativasConexaoWs = 25;
     /// <summary>

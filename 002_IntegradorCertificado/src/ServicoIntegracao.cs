@@ -25,6 +25,7 @@ public class ServicoIntegracao
     private const string StatusParado = "Parado";
     private const string StatusExecutando = "Executando";
     private const string StatusAguardando = "Aguardando";
+    private static readonly object BloqueioStatus = new object();
     /// <summary>
     /// Solicitações em andamento no processamento.
     /// Ao frente, o utilizador deverá consultar o status para verificar se realmente acabou.
@@ -65,9 +66,7 @@ public class ServicoIntegracao
     /// </summary>
     public static bool IsExecucao()
     {
-        // The lock is taken on the current string instance, and that instance changes whenever the
-        // status is reassigned.
-        lock (StatusAtual)
+        lock (BloqueioStatus)
         {
             return StatusAtual.Equals(StatusExecutando);
         }
@@ -78,7 +77,7 @@ public class ServicoIntegracao
     /// </summary>
     public static bool IsAguardando()
     {
-        lock (StatusAtual)
+        lock (BloqueioStatus)
         {
             return StatusAtual.Equals(StatusAguardando);
         }
@@ -89,7 +88,7 @@ public class ServicoIntegracao
     /// </summary>
     public static bool IsParado()
     {
-        lock (StatusAtual)
+        lock (BloqueioStatus)
         {
             return StatusAtual.Equals(StatusParado);
         }
@@ -100,7 +99,7 @@ public class ServicoIntegracao
     /// </summary>
     public static void PararServico()
     {
-        lock (StatusAtual)
+        lock (BloqueioStatus)
         {
             if (!StatusAtual.Equals(StatusExecutando))
             {
@@ -123,7 +122,8 @@ public class ServicoIntegracao
             throw new Exception("Não há CPF/CNPJ configurado para executar o serviço.");
         }
 
-        lock (StatusAtual)
+        lock (UtilizadoresEmExecucao)
+        lock (BloqueioStatus)
         {
             // Only a fully stopped service can start; Aguardando also refuses until every thread
             // has finished.
@@ -132,12 +132,16 @@ public class ServicoIntegracao
                 throw new Exception("O Serviço de Integração não está parado.");
             }
 
+            // Each utilizador is counted before its thread starts, so EncerrarVerificacao can tell
+            // when the last one ends, also one that could not start.
+            Globais.Utilizadores.ForEach(u => AdicionarVerificacao(u.CpfCnpj));
+
             foreach (Utilizador utilizador in Globais.Utilizadores)
             {
                 //Executa por CPF/CNPJ.
                 Thread t = new Thread(() => VerificarWs(utilizador));
-                // Each thread checks IsExecucao, which only becomes true after this loop; a thread
-                // that gets there first exits at once.
+                // Each thread's IsExecucao waits for this lock, so its loop starts once this one has
+                // set Executando.
                 t.Start();
 
                 //Dá um tempo entre um cpf/cnpj e o próximo.
@@ -197,8 +201,7 @@ public class ServicoIntegracao
             {
                 //Este usuário não possui nenhum certificado vinculado. Abandona a execução.
                 ServicoLog.GravarLog("O certificado configurado não está disponível.", utilizador.CpfCnpj);
-                // The return happens before AdicionarVerificacao, so this utilizador never counts
-                // toward finishing the run.
+                EncerrarVerificacao(utilizador.CpfCnpj);
                 return;
             }
 
@@ -209,12 +212,9 @@ public class ServicoIntegracao
         catch (Exception ex)
         {
             ServicoLog.GravarLog("Não foi possível iniciar o serviço de integração.", utilizador.CpfCnpj, ex);
+            EncerrarVerificacao(utilizador.CpfCnpj);
             return;
         }
-
-        // Each utilizador must be registered before its loop, so EncerrarVerificacao can tell when
-        // the last one ends.
-        AdicionarVerificacao(utilizador.CpfCnpj);
 
         while (IsExecucao())
         {
@@ -223,6 +223,7 @@ public class ServicoIntegracao
             try
             {
                 IntegradorPedidoRetorno resposta = EnviarPedido(pedido);
+                numeroErros = 0;
 
                 if (resposta.resultado == IntegradorPedidoResultado.NovaSolicitacao)
                 {
@@ -235,7 +236,7 @@ public class ServicoIntegracao
             }
             catch (Exception ex)
             {
-                // Only exceptions count as errors; a reply without a request does not.
+                // Only exceptions count as errors, and any reply ends a run of them.
                 numeroErros++;
 
                 ServicoLog.GravarLog("Não foi possível conectar-se ao servidor remoto.", utilizador.CpfCnpj, ex);
@@ -273,7 +274,7 @@ public class ServicoIntegracao
 
             if (!UtilizadoresEmExecucao.Any())
             {
-                lock (StatusAtual)
+                lock (BloqueioStatus)
                 {
                     StatusAtual = StatusParado;
                 }
@@ -432,7 +433,11 @@ public class ServicoIntegracao
     {
         // First throws if the Id is not in the list, or if the CPF/CNPJ is not among the
         // utilizadores.
-        IntegradorSolicitacao solicitacao = solicitacoesProcessamento.First(x => x.Id == idSolicitacao);
+        IntegradorSolicitacao solicitacao;
+        lock (solicitacoesProcessamento)
+        {
+            solicitacao = solicitacoesProcessamento.First(x => x.Id == idSolicitacao);
+        }
 
         Utilizador util = Globais.Utilizadores.First(x => x.CpfCnpj.Equals(cpfCnpj));
 

@@ -67,25 +67,26 @@ public class ServicoLog
 
                 ServicoArquivo.VerificarCriarDiretorio(pathCompleto);
 
-                StreamWriter w = new StreamWriter(pathCompleto, true);
-
-                if (!String.IsNullOrEmpty(msgLog.CpfCnpj))
+                using (StreamWriter w = new StreamWriter(pathCompleto, true))
                 {
-                    w.WriteLine("CPF/CNPJ: " + msgLog.CpfCnpj);
+                    if (!String.IsNullOrEmpty(msgLog.CpfCnpj))
+                    {
+                        w.WriteLine("CPF/CNPJ: " + msgLog.CpfCnpj);
+                    }
+
+                    w.WriteLine("Hora: " + DateTime.Now.ToLongTimeString());
+                    w.WriteLine("Mensagem: " + msgLog.Mensagem);
+
+                    if (msgLog.Ex != null)
+                    {
+                        w.WriteLine("Exceção (mensagem): " + msgLog.Ex.Message);
+                        w.WriteLine("Exceção (dump): " + msgLog.Ex.ToString());
+                    }
+
+                    w.Flush();
+                    w.Close();
+                    w.Dispose();
                 }
-
-                w.WriteLine("Hora: " + DateTime.Now.ToLongTimeString());
-                w.WriteLine("Mensagem: " + msgLog.Mensagem);
-
-                if (msgLog.Ex != null)
-                {
-                    w.WriteLine("Exceção (mensagem): " + msgLog.Ex.Message);
-                    w.WriteLine("Exceção (dump): " + msgLog.Ex.ToString());
-                }
-
-                w.Flush();
-                w.Close();
-                w.Dispose();
             }
         }
         catch { } //Problemas na hora de gravar a log? Não executa nada, deixa a aplicação continuar a execução.

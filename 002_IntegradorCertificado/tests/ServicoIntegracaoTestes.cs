@@ -77,6 +77,7 @@ public class ServicoIntegracaoTestes
         pedido.LoadXml(resposta.DocumentElement["Resposta"].InnerText);
         Assert.Equal(new[] { "135", "135" }, pedido.GetElementsByTagName("CodigoRetornoSefaz").Cast<XmlNode>().Select(n => n.InnerText));
         Assert.Contains("Manifestacao", ArquivoGuardado("Manifestacao"));
+        Assert.Equal(210240, (int)WsIntegracaoCertificado.ManifestacaoDestinatarioNFe.OperacaoNaoRealizada);
     }
 
     [Fact]
@@ -99,6 +100,57 @@ public class ServicoIntegracaoTestes
         Assert.True(ServicoIntegracao.IsAguardando());
         Assert.True(servicos.Concluida.WaitOne(10000));
         Assert.True(ServicoIntegracao.IsParado());
+    }
+
+    [Fact]
+    public void UtilizadorSemCertificadoNaoPrendeOServico()
+    {
+        Globais.Utilizadores = new List<Utilizador> { new Utilizador { CpfCnpj = Servicos.Cnpj, ChaveIntegrador = Servicos.Chave, SerialCertificado = "00" } };
+
+        ServicoIntegracao.IniciarServico();
+
+        Assert.True(servicos.Concluida.WaitOne(10000));
+        Assert.True(ServicoIntegracao.IsParado());
+    }
+
+    static int Contar(string mensagem)
+    {
+        lock (Globais.HistoricoLog) return Globais.HistoricoLog.Count(m => m.Mensagem == mensagem);
+    }
+
+    static void Esperar(string mensagem, int antes)
+    {
+        for (int i = 0; i < 100 && Contar(mensagem) == antes; i++) Thread.Sleep(50);
+    }
+
+    [Fact]
+    public void SoFalhasSeguidasParamOServico()
+    {
+        const string falha = "Não foi possível conectar-se ao servidor remoto.", resposta = "Nenhuma solicitação encontrada...", chave = "IntegradorCertificado_WsIntegracaoCertificado_RecepcaoPedido";
+        var configuracao = IntegradorCertificado.Properties.Settings.Default;
+        var endereco = configuracao[chave];
+        Globais.MaximoTentativasConexaoWs = 2;
+        try
+        {
+            ServicoIntegracao.IniciarServico();
+            for (int i = 0; i < 2; i++)
+            {
+                int falhas = Contar(falha);
+                configuracao[chave] = "http://127.0.0.1:1/";
+                Esperar(falha, falhas);
+                int respostas = Contar(resposta);
+                configuracao[chave] = endereco;
+                Esperar(resposta, respostas);
+            }
+            Assert.True(ServicoIntegracao.IsExecucao());
+            ServicoIntegracao.PararServico();
+            Assert.True(servicos.Concluida.WaitOne(10000));
+        }
+        finally
+        {
+            configuracao[chave] = endereco;
+            Globais.MaximoTentativasConexaoWs = 25;
+        }
     }
 
     [Fact]

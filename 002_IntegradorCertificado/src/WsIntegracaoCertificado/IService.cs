@@ -307,11 +307,11 @@ namespace WsIntegracaoCertificado
 
         /// <remarks/>
         [XmlEnumAttribute("210220")]
-        OperacaoNaoRealizada = 210220,
+        Desconhecimento = 210220,
 
         /// <remarks/>
         [XmlEnumAttribute("210240")]
-        Desconhecimento = 210240,
+        OperacaoNaoRealizada = 210240,
     }
 
     [GeneratedCodeAttribute("System.Xml", "4.8.3752.0")]
