@@ -149,12 +149,12 @@ Public Class DestinatarioNFe
         ' becomes "01310100".
         Dim removeCaracteresNaoNumericos As Regex = New Regex(pattern:="[^0-9]", options:=RegexOptions.Compiled)
         enderDest = New EnderecoDestinatario()
-        enderDest.CEP = removeCaracteresNaoNumericos.Replace(cep, "")
+        enderDest.CEP = If(String.IsNullOrWhiteSpace(cep), Nothing, removeCaracteresNaoNumericos.Replace(cep, ""))
         enderDest.cMun = IIf(String.IsNullOrWhiteSpace(codigoMunicipio), Nothing, codigoMunicipio)
         enderDest.cPais = codigoPais
         ' Without this flag the serializer leaves cPais out even though a value was assigned.
         enderDest.cPaisSpecified = True
-        enderDest.fone = removeCaracteresNaoNumericos.Replace(fone, "")
+        enderDest.fone = If(String.IsNullOrWhiteSpace(fone), Nothing, removeCaracteresNaoNumericos.Replace(fone, ""))
         ' Blank text becomes Nothing so the element is left out instead of written empty; any
         ' other value is trimmed.
         enderDest.nro = If(String.IsNullOrWhiteSpace(numero), Nothing, numero.Trim())

@@ -605,13 +605,9 @@ Public Class [NotaFiscalEletronica]
             ' ASCII encoding turns any non-ASCII character into "?" before hashing.
             Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(strHASH)
             bytes = sha1.ComputeHash(bytes) 'Gera o HASH(SHA-1) no byte 
-            Dim strHashHex As String = ""
-            For Each b As Byte In bytes
-                ' Two lowercase hex digits per byte, giving 40 characters for a SHA-1 digest.
-                strHashHex += b.ToString("x2")
-            Next
             RespTec.idCSRT = idCSRT1
-            RespTec.hashCSRT = strHashHex
+            ' The layout takes the 20-byte SHA-1 digest in Base64, 28 characters.
+            RespTec.hashCSRT = Convert.ToBase64String(bytes)
         End If
         InformacoesNfe.infRespTec = RespTec
 

@@ -108,6 +108,12 @@ Public Class ServicoDistribuicaoDFeTestes
         Assert.Equal(PedidoStatus.FalhaEnvio, p.Status)
         Assert.NotNull(p.XmlEnvio)
 
+        ' O CT-e em homologação vai ao endereço de homologação, não ao de produção.
+        Dim cte = Servico(TipoDocumento.CTe)
+        cte.TipoAmbiente = TipoAmbiente.Homologacao
+        Sefaz.Configurar("CTeDistribuicaoDFeHomologacao", "http://127.0.0.1:18089/")
+        Assert.Equal(PedidoStatus.FalhaEnvio, cte.ConsultarDFeUltimoNsu(0, False).Pedidos.Single().Status)
+
         ' Retorno sem cStat: a falha de leitura não é trocada pelo sucesso.
         Using servidor = Sefaz.RespostaFixa(18088, "<nfeDistDFeInteresseResponse xmlns=""http://www.portalfiscal.inf.br/nfe/wsdl/NFeDistribuicaoDFe""><nfeDistDFeInteresseResult><retDistDFeInt xmlns=""http://www.portalfiscal.inf.br/nfe""><xMotivo>?</xMotivo></retDistDFeInt></nfeDistDFeInteresseResult></nfeDistDFeInteresseResponse>")
             Sefaz.Configurar("NFeDistribuicaoDFeHomologacao", "http://127.0.0.1:18088/")

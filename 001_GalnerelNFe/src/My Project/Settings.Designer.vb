@@ -120,7 +120,16 @@ Namespace My
 
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),
-         Global.System.Configuration.DefaultSettingValueAttribute("https://hom.nfe.fazenda.gov.br/RecepcaoEvento/RecepcaoEvento.asmx")>
+         Global.System.Configuration.DefaultSettingValueAttribute("https://hom1.cte.fazenda.gov.br/CTeDistribuicaoDFe/CTeDistribuicaoDFe.asmx")>
+        Public ReadOnly Property CTeDistribuicaoDFeHomologacao() As String
+            Get
+                Return CType(Me("CTeDistribuicaoDFeHomologacao"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),
+         Global.System.Configuration.DefaultSettingValueAttribute("https://hom1.nfe.fazenda.gov.br/NFeRecepcaoEvento4/NFeRecepcaoEvento4.asmx")>
         Public ReadOnly Property NFeRecepcaoEventoHomologacao() As String
             Get
                 Return CType(Me("NFeRecepcaoEventoHomologacao"), String)

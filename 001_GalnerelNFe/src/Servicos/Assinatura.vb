@@ -46,7 +46,7 @@ Namespace Servicos
       If _Certificado.HasPrivateKey = False Then
         Throw New CertificadoInvalidoException
       End If
-      If _Certificado.NotAfter > Date.Now And _Certificado.NotBefore < Date.Now Then
+      If _Certificado.NotAfter < Date.Now Or _Certificado.NotBefore > Date.Now Then
         Throw New CertificadoExpiradoException()
       End If
     End Sub

@@ -131,7 +131,7 @@ Namespace Servicos
       ' cUF takes the underlying integer of the SiglaUf member as is.
       cancelamstoWS.nfeCabecMsgValue.cUF = CInt(siglaUf)
       '* Definimos a versão do leiaute
-      cancelamstoWS.nfeCabecMsgValue.versaoDados = "1.00"
+      cancelamstoWS.nfeCabecMsgValue.versaoDados = "2.00"
 
       '* Adiciona o certificado ao objeto de chamada do cancelamento
       cancelamstoWS.ClientCertificates.Add(_Certificado)

@@ -78,7 +78,6 @@ Public Class DownloadNota
         VerificaCertificado()
         If File.Exists(SavePath) Then File.Delete(SavePath)
         Dim usableAddress = RetornarEnderecoServidor(SiglaUf.AN, _TipoAmbiente, Consulta.Download, tipoAmbienteDownload, False)
-        usableAddress = "https://www.nfe.fazenda.gov.br/NfeDownloadNF/NfeDownloadNF.asmx"
         Dim ws As New download.br.gov.fazenda.sefazvirtual.www.NfeDownloadNF(usableAddress)
         ws.nfeCabecMsgValue = New download.br.gov.fazenda.sefazvirtual.www.nfeCabecMsg
         ' cUF is the integer value of the SiglaUf member as text, not the member's name.

@@ -57,13 +57,13 @@ Namespace Servicos
         End Sub
 
         ''' <summary>
-        ''' Sends the request with versao 3.10 and writes nothing to disk. It always resolves the
+        ''' Sends the request with versao 4.00 and writes nothing to disk. It always resolves the
         ''' NF-e server address, passing False where the other overload passes emitirNFCe.
         ''' </summary>
         Public Function InutilizarNotaVersao20(ByVal informacoesNota As NFe.Inutilizacao.InformacoesInutilizacaoNFe) As NFe.Inutilizacao.RetornoInutilizacaoNFe
             VerificaCertificado()
 
-            Dim inutilizacaoNota = New NFe.Inutilizacao.InutilizacaoNFe With {.infInut = informacoesNota, .versao = "3.10"}
+            Dim inutilizacaoNota = New NFe.Inutilizacao.InutilizacaoNFe With {.infInut = informacoesNota, .versao = "4.00"}
 
             Dim memoryStream = New MemoryStream()
             Dim serializador = New XmlSerializer(GetType(NFe.Inutilizacao.InutilizacaoNFe))

@@ -170,6 +170,9 @@ Namespace Servicos
                 If _TipoAmbiente <> Galnerel.NFe.MDFe.TAmb.Homologacao Then
                     recepcao = New wsMDFeRecepcao.MDFeRecepcao()
                     recepcao.mdfeCabecMsgValue = New wsMDFeRecepcao.mdfeCabecMsg()
+                Else
+                    recepcao = New br.gov.rs.sefaz.mdfeHRecepcao.MDFeRecepcao()
+                    recepcao.mdfeCabecMsgValue = New br.gov.rs.sefaz.mdfeHRecepcao.mdfeCabecMsg()
                 End If
 
                 ' The certificate is presented for TLS client authentication on the call. It is
@@ -267,6 +270,9 @@ Namespace Servicos
                 If _TipoAmbiente <> Galnerel.NFe.MDFe.TAmb.Homologacao Then
                     recibo = New wsMDFeRetRecepcao.MDFeRetRecepcao()
                     recibo.mdfeCabecMsgValue = New wsMDFeRetRecepcao.mdfeCabecMsg()
+                Else
+                    recibo = New br.gov.rs.sefaz.mdfeHRetRecepcao.MDFeRetRecepcao()
+                    recibo.mdfeCabecMsgValue = New br.gov.rs.sefaz.mdfeHRetRecepcao.mdfeCabecMsg()
                 End If
 
                 recibo.ClientCertificates.Add(_Certificado)

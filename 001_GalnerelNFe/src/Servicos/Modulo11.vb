@@ -2,9 +2,10 @@ Namespace Servicos
 Public Class Modulo11
   Public Function DigitoVerificador(ByVal chave As String) As Integer
     If chave Is Nothing Then Return -1
-    For i As Integer = 0 To chave.Length - 1
+    ' From the end, so removing a non-digit leaves the positions still to visit in place.
+    For i As Integer = chave.Length - 1 To 0 Step -1
       If Not IsNumeric(chave(i)) Then
-        chave = chave.Remove(i)
+        chave = chave.Remove(i, 1)
       End If
     Next
     If chave.Length = 0 Then Return -1

@@ -445,6 +445,10 @@ Namespace Servicos
                     .SoapVersion = SoapProtocolVersion.Soap12
                 }
 
+                If Me.TipoAmbiente = TipoAmbiente.Homologacao Then
+                    ws.Url = My.MySettings.Default.CTeDistribuicaoDFeHomologacao
+                End If
+
                 ' A new proxy is built on every call. The certificate is offered as the TLS client
                 ' certificate for the connection.
                 ws.ClientCertificates.Add(Me.Certificado)
