@@ -56,8 +56,8 @@ Public Class ImpostoItemNFe
             End If
         End Get
         Set(ByVal value As Object())
-            ' Replaces the whole list with the given entries.
-            Me._Items = value.ToList
+            ' Replaces the whole list with the given entries; Nothing clears it.
+            Me._Items = If(value Is Nothing, Nothing, value.ToList)
         End Set
     End Property
 

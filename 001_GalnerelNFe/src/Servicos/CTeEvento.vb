@@ -130,14 +130,14 @@ Public Class CTeEvento
 
     ''' <summary>
     ''' A missing extension is appended, as "evento" to "evento.xml"; the comparison is
-    ''' case-sensitive, so ".XML" is also replaced.
+    ''' case-sensitive, so ".XML" is also replaced, and only the file name's own extension.
     ''' </summary>
     Private Function VerificarExtensaoCaminho(ByRef caminho As String) As String
         Dim extensao As String = Path.GetExtension(caminho)
         If String.IsNullOrEmpty(extensao) Then
             Return caminho & xmlExt
         ElseIf extensao <> xmlExt Then
-            Return caminho.Replace(extensao, xmlExt)
+            Return Path.ChangeExtension(caminho, xmlExt)
         End If
 
         Return caminho

@@ -199,10 +199,10 @@ Namespace Servicos
                 celula.Padding = 0.5
                 t2.AddCell(celula)
 
-                ' vUnCom arrives with a dot as the decimal mark. It is switched to a comma so CDec
-                ' can read it under a culture that uses a comma, such as pt-BR. AwayFromZero
-                ' rounds 2.345 to 2.35, where the default banker's rounding would give 2.34.
-                Dim vl_unit As Decimal = CDec(NFe.InformacoesNfe.det(i).prod.vUnCom.Replace(".", ","))
+                ' vUnCom arrives with a dot as the decimal mark, so it is read with the invariant
+                ' culture, whatever the machine's. AwayFromZero rounds 2.345 to 2.35, where the
+                ' default banker's rounding would give 2.34.
+                Dim vl_unit As Decimal = Decimal.Parse(NFe.InformacoesNfe.det(i).prod.vUnCom, Globalization.CultureInfo.InvariantCulture)
                 celula = New PdfPCell(New Phrase(Decimal.Round(vl_unit, 2, MidpointRounding.AwayFromZero), fontRegular2))
                 celula.HorizontalAlignment = Element.ALIGN_RIGHT
                 celula.Border = 0
@@ -482,25 +482,25 @@ Namespace Servicos
             t5.AddCell(celula)
 
 
-            ' InformacoesSup is read here without the Nothing check used above, so the QR text
-            ' must be present or this line throws.
-            Dim textoQrCode As String = notaProcessada.NFe.InformacoesSup.qrCode
-            Dim NFCeQrCode As iTextSharp.text.pdf.BarcodeQRCode = New iTextSharp.text.pdf.BarcodeQRCode(textoQrCode, 10, 10, Nothing)
-            Dim NFCeImage As Image = NFCeQrCode.GetImage()
-            ' Scaling to 80% keeps the code inside the narrow page.
-            NFCeImage.ScalePercent(80)
-            celula = New PdfPCell(NFCeImage)
-            celula.Border = 0
-            celula.HorizontalAlignment = Element.ALIGN_CENTER
-            celula.Padding = 0
-            t5.AddCell(celula)
+            ' Like the key URL above, the QR code is drawn only when InformacoesSup carries it.
+            If notaProcessada.NFe.InformacoesSup IsNot Nothing AndAlso notaProcessada.NFe.InformacoesSup.qrCode IsNot Nothing Then
+                Dim textoQrCode As String = notaProcessada.NFe.InformacoesSup.qrCode
+                Dim NFCeQrCode As iTextSharp.text.pdf.BarcodeQRCode = New iTextSharp.text.pdf.BarcodeQRCode(textoQrCode, 10, 10, Nothing)
+                Dim NFCeImage As Image = NFCeQrCode.GetImage()
+                ' Scaling to 80% keeps the code inside the narrow page.
+                NFCeImage.ScalePercent(80)
+                celula = New PdfPCell(NFCeImage)
+                celula.Border = 0
+                celula.HorizontalAlignment = Element.ALIGN_CENTER
+                celula.Padding = 0
+                t5.AddCell(celula)
+            End If
 
 
-            ' The printed time comes from DateTime.Now when the PDF is made, not from a value in
-            ' infProt.
+            ' The printed time is the authorization's, dhRecbto of infProt.
             Dim protocolo As String = String.Format("Protocolo de Autorização: {0} {1:dd/MM/yyyy HH:mm:ss}",
                                                     notaProcessada.protNFe.infProt.nProt,
-                                                    DateTime.Now)
+                                                    CDate(notaProcessada.protNFe.infProt.dhRecbto))
             celula = New PdfPCell(New Phrase(protocolo, fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_CENTER
             celula.Border = 0

@@ -11,9 +11,8 @@ Namespace Servicos.NFCe
     Public Class RegrasNFCe
         Private formatProvider As System.Globalization.CultureInfo
         ''' <summary>
-        ''' Running ICMS sums filled by ValidarICMS and ValidarICMSSimplesNacional. Neither field is
-        ''' reset in Valida, so the sums keep growing over every Valida call made on the same
-        ''' instance.
+        ''' Running ICMS sums filled by ValidarICMS and ValidarICMSSimplesNacional. Valida resets
+        ''' both, so each call sums only its own invoice.
         ''' </summary>
         Private _totalvBC As Decimal = 0
         Private _totalvICMS As Decimal = 0
@@ -30,6 +29,8 @@ Namespace Servicos.NFCe
             ' The message count is taken before validating, so ErroDeRegras reflects only the
             ' messages added by this call.
             Dim numeroDeErros As Integer = resultado.MensagensDeErro.ErrosESolucoes.Count
+            _totalvBC = 0
+            _totalvICMS = 0
 
             If infNfe.ide.mod <> ModeloDocumento.NFCe Then
                 resultado.MensagensDeErro.Add("ide.mod diferente de 65.", "NFCe precisa ser do modelo 65. Modelo informado:" & CType(infNfe.ide.mod, Integer))
@@ -109,17 +110,17 @@ Namespace Servicos.NFCe
             Dim strDhEmi As String = String.Empty
             Dim strDhCont As String = String.Empty
 
-            ' Only the first 19 characters (yyyy-MM-ddTHH:mm:ss) are parsed, so a trailing UTC
-            ' offset is dropped. A value of 19 characters or fewer leaves strDhEmi empty, and the
+            ' The value is parsed with its UTC offset (yyyy-MM-ddTHH:mm:sszzz) and turned into
+            ' local time. A value of 19 characters or fewer leaves strDhEmi empty, and the
             ' parse below fails.
             If Not String.IsNullOrWhiteSpace(infNfe.ide.dhEmi) AndAlso infNfe.ide.dhEmi.Length > 19 Then
-                strDhEmi = infNfe.ide.dhEmi.Substring(0, 19)
+                strDhEmi = infNfe.ide.dhEmi
             End If
             If Not String.IsNullOrWhiteSpace(infNfe.ide.dhCont) AndAlso infNfe.ide.dhCont.Length > 19 Then
-                strDhCont = infNfe.ide.dhCont.Substring(0, 19)
+                strDhCont = infNfe.ide.dhCont
             End If
 
-            If Not DateTime.TryParseExact(strDhEmi, "yyyy-MM-ddTHH:mm:ss", Nothing, Globalization.DateTimeStyles.None, dtEmissao) Then
+            If Not DateTime.TryParseExact(strDhEmi, "yyyy-MM-ddTHH:mm:sszzz", Nothing, Globalization.DateTimeStyles.None, dtEmissao) Then
                 resultado.MensagensDeErro.Add("dhEmi inválida.", "A data de emissão deve ser informada no formato correto.")
             Else
                 ' The accepted window is more than 5 minutes before the local clock up to the
@@ -134,7 +135,7 @@ Namespace Servicos.NFCe
             End If
 
             If contingencia Then
-                If Not DateTime.TryParseExact(strDhCont, "yyyy-MM-ddTHH:mm:ss", Nothing, Globalization.DateTimeStyles.None, dtContingencia) Then
+                If Not DateTime.TryParseExact(strDhCont, "yyyy-MM-ddTHH:mm:sszzz", Nothing, Globalization.DateTimeStyles.None, dtContingencia) Then
                     resultado.MensagensDeErro.Add("dhCont inválida.", "A data de entrada em contingência deve ser informada no formato correto.")
                 Else
                     ' If dhEmi failed to parse, dtEmissao is DateTime.MinValue, so any valid
@@ -197,13 +198,14 @@ Namespace Servicos.NFCe
                     End If
 
                     If tipoImposto Is GetType(ImpostoItemsICMS) Then
-                        ' An exception inside ValidarICMS ends that item's ICMS checks without a
+                        ' An exception inside ValidarICMS ends that item's ICMS checks with a
                         ' message. impostoIcms is already assigned at that point, so ValidarCFOP
                         ' still runs for the item.
                         Try
                             impostoIcms = CType(impostoItem, ImpostoItemsICMS)
                             ValidarICMS(det.prod, impostoIcms, numeroDoItem, resultado)
                         Catch ex As Exception
+                            resultado.MensagensDeErro.Add("ICMS inválido para item número " & numeroDoItem.ToString(), "Os valores vBC, pICMS e vICMS do ICMS devem ser informados no formato correto.")
                         End Try
                     End If
                 Next
@@ -248,7 +250,8 @@ Namespace Servicos.NFCe
                     End If
                 End If
 
-                ValidarCFOP(det.prod.CFOP, impostoIcms, numeroDoItem, resultado)
+                ' An item without an ICMS group (ISSQN only) has no CFOP rule here.
+                If impostoIcms IsNot Nothing Then ValidarCFOP(det.prod.CFOP, impostoIcms, numeroDoItem, resultado)
 
                 ' Quantity is kept to 4 places and unit price to 10. The remaining values use
                 ' ToDecimal's default of 2 places.
@@ -277,8 +280,7 @@ Namespace Servicos.NFCe
             Next
 
             ' A parse exception anywhere in this block ends the remaining total comparisons
-            ' without adding a message. The transport, payment and purchase checks below still
-            ' run.
+            ' with one message. The transport, payment and purchase checks below still run.
             Try
                 Dim vNF As Decimal = ToDecimal(infNfe.total.ICMSTot.vNF)
                 Dim vFrete As Decimal = ToDecimal(infNfe.total.ICMSTot.vFrete)
@@ -325,6 +327,7 @@ Namespace Servicos.NFCe
                     resultado.MensagensDeErro.Add("Erro na tag <total><ICMSTot><vNF>: O total cobrado não confere.", "O total da NFCe (vNF) deve ser igual a soma do total de cada item (vProd) menos o total de desconto (vDesc) mais ST, mais Frete, mais Seguro, mais Outros.")
                 End If
             Catch ex As Exception
+                resultado.MensagensDeErro.Add("Erro na tag <total><ICMSTot>: valor inválido.", "Os valores dos totais devem ser informados no formato correto.")
             End Try
 
             If infNfe.transp.modFrete <> ModalidadeFrete.SemFrete Then
