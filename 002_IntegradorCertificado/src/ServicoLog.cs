@@ -82,10 +82,6 @@ public class ServicoLog
                         w.WriteLine("Exceção (mensagem): " + msgLog.Ex.Message);
                         w.WriteLine("Exceção (dump): " + msgLog.Ex.ToString());
                     }
-
-                    w.Flush();
-                    w.Close();
-                    w.Dispose();
                 }
             }
         }
