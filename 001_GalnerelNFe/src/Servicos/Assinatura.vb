@@ -95,7 +95,7 @@ Namespace Servicos
       Dim xmlDocument As New XmlDocument
       ' The Signature is rebuilt by hand from SignedInfo, SignatureValue and KeyInfo, in the order
       ' XML-DSig requires.
-      Dim signNode As XmlElement = xmlDocument.CreateElement("Signature", "http://www.w3.org/2000/09/xmldsig#")
+      Dim signNode As XmlElement = xmlDocument.CreateElement("Signature", SignedXml.XmlDsigNamespaceUrl)
       Dim signInfoNode As XmlElement = signedXML.SignedInfo.GetXml
       Dim keyNode As XmlElement = signedXML.KeyInfo.GetXml
       Dim signValueNode As XmlElement = xmlDocument.CreateElement("SignatureValue", signNode.NamespaceURI)

@@ -63,7 +63,7 @@ Public Class ManifestacaoDestinatario
         ' A batch holds 1 to 20 access keys. A null or empty list is rejected before any work.
         If ((chaves Is Nothing) OrElse chaves.Count = 0 OrElse chaves.Count > 20) Then Throw New ArgumentException("É necessário informar uma lista contendo de 1 a 20 chaves.")
         ' Only codes defined in the event-description enum are accepted.
-        If (Not [Enum].IsDefined(GetType(TEventoInfEventoDetEventoDescEvento), tipoEvento)) Then Throw New ArgumentException(String.Format("O código do evento é inválido. Informar Confirmação ({0}), Ciência ({1}), Desconhecimento ({2}) ou Operação não Realizada ({3}).", 210200, 210210, 210220, 210240))
+        If (Not [Enum].IsDefined(GetType(TEventoInfEventoDetEventoDescEvento), tipoEvento)) Then Throw New ArgumentException(String.Format("O código do evento é inválido. Informar Confirmação ({0}), Ciência ({1}), Desconhecimento ({2}) ou Operação não Realizada ({3}).", CInt(TEventoInfEventoDetEventoDescEvento.ConfirmacaoDaOperacao), CInt(TEventoInfEventoDetEventoDescEvento.CienciaDaOperacao), CInt(TEventoInfEventoDetEventoDescEvento.DesconhecimentoDaOperacao), CInt(TEventoInfEventoDetEventoDescEvento.OperacaoNaoRealizada)))
 
         Dim retorno = New Pedido()
         Dim eventos = New List(Of TEvento)
@@ -88,7 +88,7 @@ Public Class ManifestacaoDestinatario
                     .detEvento.descEvento = tipoEvento
                     ' A justification is sent only for event 210240. It is ignored for the other
                     ' three types.
-                    If tipoEvento = 210240 Then
+                    If tipoEvento = TEventoInfEventoDetEventoDescEvento.OperacaoNaoRealizada Then
                         .detEvento.xJust = justificativa
                     End If
                     ' The zzz format gives the local UTC offset, for example

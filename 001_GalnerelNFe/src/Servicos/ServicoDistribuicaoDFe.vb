@@ -67,7 +67,7 @@ Namespace Servicos
                     Me.TipoDFe = tipoDFe
                     VerificarCertificado()
                 Case Else
-                    Throw New ArgumentException(String.Format("O tipo de documento (tipoDFe) deve ser NF-e ({0}) ou CT-e ({1}).", 11, 21))
+                    Throw New ArgumentException(String.Format("O tipo de documento (tipoDFe) deve ser NF-e ({0}) ou CT-e ({1}).", CInt(DistribuicaoDFe.TipoDocumento.NFe), CInt(DistribuicaoDFe.TipoDocumento.CTe)))
             End Select
         End Sub
 
@@ -120,7 +120,7 @@ Namespace Servicos
 
             ' Without finalizarConsulta the loop runs once and the batch holds a single request.
             Do
-                Dim p As Pedido = ConsultarDFeSefaz(ultimoNsu, -1, Nothing)
+                Dim p As Pedido = ConsultarDFeSefaz(ultimoNsu, NsuNulo, Nothing)
                 lote.Pedidos.Add(p)
 
                 ' The loop continues only after a successful, completed query that has not reached
@@ -166,7 +166,7 @@ Namespace Servicos
             ' One request per NSU, in list order, with duplicates queried again. A failure is kept
             ' in its own Pedido and the remaining NSUs are still queried.
             For x As Integer = 0 To nsus.Count - 1
-                Dim p As Pedido = ConsultarDFeSefaz(-1, nsus(x), Nothing)
+                Dim p As Pedido = ConsultarDFeSefaz(NsuNulo, nsus(x), Nothing)
                 lote.Pedidos.Add(p)
             Next
 
@@ -201,7 +201,7 @@ Namespace Servicos
             Dim lote As New PedidoCollection(Me.CpfCnpj, Me.Uf)
 
             For x As Integer = 0 To chaves.Count - 1
-                Dim p As Pedido = ConsultarDFeSefaz(-1, -1, chaves(x))
+                Dim p As Pedido = ConsultarDFeSefaz(NsuNulo, NsuNulo, chaves(x))
                 lote.Pedidos.Add(p)
             Next
 
@@ -233,7 +233,7 @@ Namespace Servicos
 
                     ' Precedence is ultimoNsu, then nsu, then chave. Callers pass -1 for the
                     ' values they do not use.
-                    If ultimoNsu > -1 Then
+                    If ultimoNsu > NsuNulo Then
                         p.TipoConsulta = TipoConsulta.Distribuicao
                         p.Valor = ultimoNsu
 
@@ -245,7 +245,7 @@ Namespace Servicos
                         newConsChNFe = Nothing
 
                         xmlConsulta = GerarConsultaDFe(UriNSNFe, SerializerNFe, CriarConsultaNFe(newConsDist, newConsNSU, newConsChNFe))
-                    ElseIf nsu > -1 Then
+                    ElseIf nsu > NsuNulo Then
                         p.TipoConsulta = TipoConsulta.Nsu
                         p.Valor = nsu
 
@@ -276,7 +276,7 @@ Namespace Servicos
 
                     ' CT-e has no key query. ConsultarDFeNFeChaves refuses CT-e, so the Else
                     ' branch below always means a single NSU.
-                    If ultimoNsu > -1 Then
+                    If ultimoNsu > NsuNulo Then
                         p.TipoConsulta = TipoConsulta.Distribuicao
                         p.Valor = ultimoNsu
 
@@ -380,7 +380,7 @@ Namespace Servicos
                 ' A CpfCnpj of 14 characters is sent as CNPJ; any other length, including an
                 ' 11-character CPF, is sent as CPF. A Nothing CpfCnpj fails here and surfaces as
                 ' the wrapped creation error.
-                Dim novo As New NFeDistribuicaoDFe.distDFeInt With { _
+                Return New NFeDistribuicaoDFe.distDFeInt With { _
                       .consulta = consulta, _
                       .cpfCnpj = Me.CpfCnpj, _
                       .cUFAutor = Me.Uf, _
@@ -388,8 +388,6 @@ Namespace Servicos
                       .versao = NFeDistribuicaoDFe.TVerDistDFe.Versao101, _
                       .TipoPessoa = If(Me.CpfCnpj.Length = 14, NFeDistribuicaoDFe.TipoPessoa.CNPJ, NFeDistribuicaoDFe.TipoPessoa.CPF) _
                   }
-
-                Return novo
             Catch ex As Exception
                 Throw New Exception("Não foi possível criar o objeto de consulta.", ex)
             End Try

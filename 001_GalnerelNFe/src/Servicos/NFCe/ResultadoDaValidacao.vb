@@ -93,10 +93,10 @@ Public Class MensagensDeErro
 
 		Get
 			Dim resultado As String = String.Empty
-			For Each obj As ErroESolucao In ErrosESolucoes
+			For Each erroESolucao As ErroESolucao In ErrosESolucoes
 
-				resultado &= obj.Erro & vbNewLine
-				resultado &= obj.Solucao & vbNewLine
+				resultado &= erroESolucao.Erro & vbNewLine
+				resultado &= erroESolucao.Solucao & vbNewLine
 				resultado &= vbNewLine
 
 			Next
