@@ -87,7 +87,7 @@ public class AdicionarUtilizador : Form
 				cpfCnpj = novo.CpfCnpj,
 				info = new WsIntegracaoCertificado.IntegradorPedidoInfo()
 				{
-					versao = "6.0",
+					versao = Globais.CurrentVersion,
 					dataHoraEfetivacaoCertificado = certificado.NotBefore,
 					dataHoraVencimentoCertificado = certificado.NotAfter,
 				},

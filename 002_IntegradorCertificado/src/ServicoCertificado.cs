@@ -62,7 +62,7 @@ public class ServicoCertificado
                 MessageBox.Show("Nenhum certificado foi encontrado. Insira ou instale o certificado desejado e rode a aplicação novamente!");
             }
 
-            Environment.Exit(1); //Saída com erro genérico.
+            Environment.Exit(Globais.SaidaErro); //Saída com erro genérico.
         }
     }
 

@@ -171,7 +171,7 @@ public class ServicoIntegracao
         // The values are concatenated with no escaping, so a '<' or '&' in any of them breaks
         // LoadXml.
         doc.LoadXml("<pedido>" +
-            "<versao>6.0</versao>" +
+            "<versao>" + Globais.CurrentVersion + "</versao>" +
             "<cpfCnpj>" + cpfCnpj + "</cpfCnpj>" +
             "<chave>" + chave + "</chave>" +
             "<acao>" + acao + "</acao>" +
