@@ -71,7 +71,7 @@ Public Class [NotaFiscalEletronica]
         ' An NFC-e never carries a departure date; other models get one only when a date is
         ' given.
         If modeloDocumento <> Galnerel.NFe.Core.ModeloDocumento.NFCe Then
-            If dataSaidaMercadorias <> "#12:00:00 AM#" Then
+            If dataSaidaMercadorias <> Date.MinValue Then
                 identificacaoNota.dhSaiEnt = dataSaidaMercadorias.ToString("yyyy-MM-ddTHH:mm:sszzz")
             Else
                 identificacaoNota.dhSaiEnt = Nothing
@@ -276,43 +276,43 @@ Public Class [NotaFiscalEletronica]
         Dim cultureInfo = New System.Globalization.CultureInfo("en-US", False)
         cultureInfo.NumberFormat.NumberGroupSeparator = ""
 
-        Dim vICMS As New ValoresTotaisIcms
+        Dim totaisIcms As New ValoresTotaisIcms
 
         ' Every ICMSTot value is always written, zero as "0.00". The ISSQN and withholding
         ' totals instead leave non-positive values unset.
-        vICMS.vBC = valorBaseCalculo.ToString("N", cultureInfo)
-        vICMS.vBCST = baseCalculoSt.ToString("N", cultureInfo)
-        vICMS.vICMSDeson = valorIcmsDesoneracao.ToString("N", cultureInfo)
-        vICMS.vCOFINS = valorCofins.ToString("N", cultureInfo)
-        vICMS.vDesc = valorDesconto.ToString("N", cultureInfo)
-        vICMS.vFrete = valorFrete.ToString("N", cultureInfo)
-        vICMS.vICMS = valorIcms.ToString("N", cultureInfo)
-        vICMS.vII = valorIi.ToString("N", cultureInfo)
-        vICMS.vIPI = valorIpi.ToString("N", cultureInfo)
-        vICMS.vNF = valorNotaFiscal.ToString("N", cultureInfo)
-        vICMS.vOutro = valorOutros.ToString("N", cultureInfo)
-        vICMS.vPIS = valorPis.ToString("N", cultureInfo)
-        vICMS.vProd = valorProduto.ToString("N", cultureInfo)
-        vICMS.vSeg = valorSeguro.ToString("N", cultureInfo)
-        vICMS.vST = valorSt.ToString("N", cultureInfo)
-        vICMS.vFCP = valorTotalFCP.ToString("N", cultureInfo)
-        vICMS.vFCPST = valorTotalFCPST.ToString("N", cultureInfo)
-        vICMS.vFCPSTRet = valorTotalFCPRet.ToString("N", cultureInfo)
-        vICMS.vIPIDevol = valorTotalIPIDevolucao.ToString("N", cultureInfo)
+        totaisIcms.vBC = valorBaseCalculo.ToString("N", cultureInfo)
+        totaisIcms.vBCST = baseCalculoSt.ToString("N", cultureInfo)
+        totaisIcms.vICMSDeson = valorIcmsDesoneracao.ToString("N", cultureInfo)
+        totaisIcms.vCOFINS = valorCofins.ToString("N", cultureInfo)
+        totaisIcms.vDesc = valorDesconto.ToString("N", cultureInfo)
+        totaisIcms.vFrete = valorFrete.ToString("N", cultureInfo)
+        totaisIcms.vICMS = valorIcms.ToString("N", cultureInfo)
+        totaisIcms.vII = valorIi.ToString("N", cultureInfo)
+        totaisIcms.vIPI = valorIpi.ToString("N", cultureInfo)
+        totaisIcms.vNF = valorNotaFiscal.ToString("N", cultureInfo)
+        totaisIcms.vOutro = valorOutros.ToString("N", cultureInfo)
+        totaisIcms.vPIS = valorPis.ToString("N", cultureInfo)
+        totaisIcms.vProd = valorProduto.ToString("N", cultureInfo)
+        totaisIcms.vSeg = valorSeguro.ToString("N", cultureInfo)
+        totaisIcms.vST = valorSt.ToString("N", cultureInfo)
+        totaisIcms.vFCP = valorTotalFCP.ToString("N", cultureInfo)
+        totaisIcms.vFCPST = valorTotalFCPST.ToString("N", cultureInfo)
+        totaisIcms.vFCPSTRet = valorTotalFCPRet.ToString("N", cultureInfo)
+        totaisIcms.vIPIDevol = valorTotalIPIDevolucao.ToString("N", cultureInfo)
         ' The three interstate destination fields are set together, and only when the
         ' destination ICMS is positive. The FCP and sender amounts are then written even if
         ' they are zero.
         If ValorIcmsUfDestinatario > 0 Then
-            vICMS.vFCPUFDest = valorFundoCombatePobresaDest.ToString("N", cultureInfo)
-            vICMS.vICMSUFDest = ValorIcmsUfDestinatario.ToString("N", cultureInfo)
-            vICMS.vICMSUFRemet = ValorICMSUFRementente.ToString("N", cultureInfo)
+            totaisIcms.vFCPUFDest = valorFundoCombatePobresaDest.ToString("N", cultureInfo)
+            totaisIcms.vICMSUFDest = ValorIcmsUfDestinatario.ToString("N", cultureInfo)
+            totaisIcms.vICMSUFRemet = ValorICMSUFRementente.ToString("N", cultureInfo)
         End If
         ' vTotTrib is left unset when it is zero or negative.
         If valorTotalTributos > 0 Then
-            vICMS.vTotTrib = valorTotalTributos.ToString("N", cultureInfo)
+            totaisIcms.vTotTrib = valorTotalTributos.ToString("N", cultureInfo)
         End If
 
-        InformacoesNfe.total.ICMSTot = vICMS
+        InformacoesNfe.total.ICMSTot = totaisIcms
 
         Return Me
     End Function
@@ -326,34 +326,34 @@ Public Class [NotaFiscalEletronica]
         Dim cultureInfo = New System.Globalization.CultureInfo("en-US", False)
         cultureInfo.NumberFormat.NumberGroupSeparator = ""
 
-        Dim vISS As New ValoresTotaisISSQN
+        Dim totaisIssqn As New ValoresTotaisISSQN
 
         ' Zero or negative amounts leave the field Nothing.
-        vISS.vBC = If(valorBaseCalculo > 0, valorBaseCalculo.ToString("N", cultureInfo), Nothing)
-        vISS.vCOFINS = If(valorCofins > 0, valorCofins.ToString("N", cultureInfo), Nothing)
-        vISS.vISS = If(valorIss > 0, valorIss.ToString("N", cultureInfo), Nothing)
-        vISS.vPIS = If(valorPis > 0, valorPis.ToString("N", cultureInfo), Nothing)
-        vISS.vServ = If(valorServicos > 0, valorServicos.ToString("N", cultureInfo), Nothing)
+        totaisIssqn.vBC = If(valorBaseCalculo > 0, valorBaseCalculo.ToString("N", cultureInfo), Nothing)
+        totaisIssqn.vCOFINS = If(valorCofins > 0, valorCofins.ToString("N", cultureInfo), Nothing)
+        totaisIssqn.vISS = If(valorIss > 0, valorIss.ToString("N", cultureInfo), Nothing)
+        totaisIssqn.vPIS = If(valorPis > 0, valorPis.ToString("N", cultureInfo), Nothing)
+        totaisIssqn.vServ = If(valorServicos > 0, valorServicos.ToString("N", cultureInfo), Nothing)
         ' dCompet is always set as a date only; an unset Date gives "0001-01-01".
-        vISS.dCompet = dataCompetencia.ToString("yyyy-MM-dd")
+        totaisIssqn.dCompet = dataCompetencia.ToString("yyyy-MM-dd")
         If ValorISSQNDeducao > 0 Then
-            vISS.vDeducao = ValorISSQNDeducao.ToString("N", cultureInfo)
+            totaisIssqn.vDeducao = ValorISSQNDeducao.ToString("N", cultureInfo)
         End If
         If ValorIssqnRetido > 0 Then
-            vISS.vISSRet = ValorIssqnRetido.ToString("N", cultureInfo)
+            totaisIssqn.vISSRet = ValorIssqnRetido.ToString("N", cultureInfo)
         End If
         If ValorDescontoInCondicionado > 0 Then
-            vISS.vDescIncond = ValorDescontoInCondicionado.ToString("N", cultureInfo)
+            totaisIssqn.vDescIncond = ValorDescontoInCondicionado.ToString("N", cultureInfo)
         End If
-        InformacoesNfe.total.ISSQNtot = vISS
+        InformacoesNfe.total.ISSQNtot = totaisIssqn
 
         Return Me
     End Function
 
     Public Function TributosRetidos(baseCalculoIrrf As Decimal, baseCalculoRetencaoPrevidencia As Decimal, _
                                     valorIrrf As Decimal, _
-                                    valorRetornoCofins As Decimal, valorRetornoCsll As Decimal, _
-                                    valorRetornoPis As Decimal, valorRetornoPrevidencia As Decimal) As NotaFiscalEletronica
+                                    valorRetidoCofins As Decimal, valorRetidoCsll As Decimal, _
+                                    valorRetidoPis As Decimal, valorRetidoPrevidencia As Decimal) As NotaFiscalEletronica
 
         If InformacoesNfe.total Is Nothing Then
             InformacoesNfe.total = New DadosTotaisNFe()
@@ -367,10 +367,10 @@ Public Class [NotaFiscalEletronica]
         retencoes.vBCIRRF = If(baseCalculoIrrf > 0, baseCalculoIrrf.ToString("N", cultureInfo), Nothing)
         retencoes.vBCRetPrev = If(baseCalculoRetencaoPrevidencia > 0, baseCalculoRetencaoPrevidencia.ToString("N", cultureInfo), Nothing)
         retencoes.vIRRF = If(valorIrrf > 0, valorIrrf.ToString("N", cultureInfo), Nothing)
-        retencoes.vRetCOFINS = If(valorRetornoCofins > 0, valorRetornoCofins.ToString("N", cultureInfo), Nothing)
-        retencoes.vRetCSLL = If(valorRetornoCsll > 0, valorRetornoCsll.ToString("N", cultureInfo), Nothing)
-        retencoes.vRetPIS = If(valorRetornoPis > 0, valorRetornoPis.ToString("N", cultureInfo), Nothing)
-        retencoes.vRetPrev = If(valorRetornoPrevidencia > 0, valorRetornoPrevidencia.ToString("N", cultureInfo), Nothing)
+        retencoes.vRetCOFINS = If(valorRetidoCofins > 0, valorRetidoCofins.ToString("N", cultureInfo), Nothing)
+        retencoes.vRetCSLL = If(valorRetidoCsll > 0, valorRetidoCsll.ToString("N", cultureInfo), Nothing)
+        retencoes.vRetPIS = If(valorRetidoPis > 0, valorRetidoPis.ToString("N", cultureInfo), Nothing)
+        retencoes.vRetPrev = If(valorRetidoPrevidencia > 0, valorRetidoPrevidencia.ToString("N", cultureInfo), Nothing)
 
         InformacoesNfe.total.retTrib = retencoes
 
@@ -516,8 +516,8 @@ Public Class [NotaFiscalEletronica]
         If String.IsNullOrWhiteSpace(obs) Then Return String.Empty
         Dim rgx = New Regex("(?:\r\n|\n|\r)", RegexOptions.Compiled)
 
-        Dim caracteresDeQuebraLinha6 As String = "&#xD;"
-        Dim caracteresDeQuebraLinha16 As String = "#xD;"
+        Dim entidadeQuebraLinha As String = "&#xD;"
+        Dim entidadeQuebraLinhaSemEComercial As String = "#xD;"
 
         Const QUEBRA_DE_LINHA_POR_CARACTERES_1 As String = "[QUEBRA_DE_LINHA_1]"
         Const QUEBRA_DE_LINHA_POR_CARACTERES_2 As String = "[QUEBRA_DE_LINHA_2]"
@@ -526,10 +526,10 @@ Public Class [NotaFiscalEletronica]
         ' back below as the literal text "&#xD;". Input that already contains either
         ' placeholder text is turned into that line-break text the same way.
         obs = rgx.Replace(obs, QUEBRA_DE_LINHA_POR_CARACTERES_1)
-        obs = obs.Replace(caracteresDeQuebraLinha6, QUEBRA_DE_LINHA_POR_CARACTERES_1)
+        obs = obs.Replace(entidadeQuebraLinha, QUEBRA_DE_LINHA_POR_CARACTERES_1)
         ' "#xD;" is also part of "&#xD;", so the full entity has to be replaced first.
         ' Swapping these two lines would leave a stray "&" before the second placeholder.
-        obs = obs.Replace(caracteresDeQuebraLinha16, QUEBRA_DE_LINHA_POR_CARACTERES_2)
+        obs = obs.Replace(entidadeQuebraLinhaSemEComercial, QUEBRA_DE_LINHA_POR_CARACTERES_2)
 
         ' GetBytes turns every character outside ISO-8859-1 into "?". The bytes are then read
         ' back with Encoding.Default, the machine's ANSI code page, so accented letters come
@@ -538,8 +538,8 @@ Public Class [NotaFiscalEletronica]
         Dim characteresIso88591Bytes = Encoding.GetEncoding("ISO-8859-1").GetBytes(obs)
         obs = Encoding.Default.GetString(characteresIso88591Bytes)
 
-        obs = obs.Replace(QUEBRA_DE_LINHA_POR_CARACTERES_1, caracteresDeQuebraLinha6)
-        obs = obs.Replace(QUEBRA_DE_LINHA_POR_CARACTERES_2, caracteresDeQuebraLinha16)
+        obs = obs.Replace(QUEBRA_DE_LINHA_POR_CARACTERES_1, entidadeQuebraLinha)
+        obs = obs.Replace(QUEBRA_DE_LINHA_POR_CARACTERES_2, entidadeQuebraLinhaSemEComercial)
 
         Return obs.Trim()
     End Function
@@ -557,11 +557,11 @@ Public Class [NotaFiscalEletronica]
         Dim cultureInfo = New System.Globalization.CultureInfo("en-US", False)
         cultureInfo.NumberFormat.NumberGroupSeparator = ""
 
-        Dim dupr As New DuplicatasCobrancaNFe
-        dupr.dVenc = dataVencimento.ToString("yyyy-MM-dd")
-        dupr.nDup = numeroParcela
-        dupr.vDup = valorParcela.ToString("N", cultureInfo)
-        _listaDuplicatas.Add(dupr)
+        Dim duplicata As New DuplicatasCobrancaNFe
+        duplicata.dVenc = dataVencimento.ToString("yyyy-MM-dd")
+        duplicata.nDup = numeroParcela
+        duplicata.vDup = valorParcela.ToString("N", cultureInfo)
+        _listaDuplicatas.Add(duplicata)
 
         cobranca.dup = _listaDuplicatas.ToArray
         ' fat is replaced on every call, so the invoice figures are those of the last
@@ -586,7 +586,7 @@ Public Class [NotaFiscalEletronica]
     ''' Fills the technical contact. CNPJ and phone keep digits only, e.g. "(11) 3333-4444"
     ''' becomes "1133334444".
     ''' </summary>
-    Public Function InformacoesResponsavelTecnico(cnpj As String, contato As String, email As String, fone As String, idCSRT1 As String, CSRT1 As String, chaveNotaFiscal As String) As NotaFiscalEletronica
+    Public Function InformacoesResponsavelTecnico(cnpj As String, contato As String, email As String, fone As String, idCsrt As String, csrt As String, chaveNotaFiscal As String) As NotaFiscalEletronica
         Dim RespTec As New InformacoesResponsavelTecnico()
         Dim objetoRegex = New Regex("[^0-9]", RegexOptions.Compiled)
 
@@ -594,18 +594,18 @@ Public Class [NotaFiscalEletronica]
         RespTec.xContato = contato
         RespTec.email = email
         RespTec.fone = objetoRegex.Replace(fone, "")
-        ' In VB a Nothing string compares equal to "", so both Nothing and an empty CSRT1 skip
+        ' In VB a Nothing string compares equal to "", so both Nothing and an empty csrt skip
         ' the hash and leave idCSRT unset.
-        If CSRT1 <> "" Then
+        If csrt <> "" Then
             Dim chaveNfe As String = objetoRegex.Replace(chaveNotaFiscal, "")
             ' Order matters: the CSRT comes first, then the access key with all non-digits
             ' stripped.
-            Dim strHASH As String = CSRT1 & chaveNfe 'CSRT + CHAVE DE ACESSO DA NFE/NFCE
+            Dim strHASH As String = csrt & chaveNfe 'CSRT + CHAVE DE ACESSO DA NFE/NFCE
             Dim sha1 As New System.Security.Cryptography.SHA1CryptoServiceProvider()
             ' ASCII encoding turns any non-ASCII character into "?" before hashing.
             Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(strHASH)
             bytes = sha1.ComputeHash(bytes) 'Gera o HASH(SHA-1) no byte 
-            RespTec.idCSRT = idCSRT1
+            RespTec.idCSRT = idCsrt
             ' The layout takes the 20-byte SHA-1 digest in Base64, 28 characters.
             RespTec.hashCSRT = Convert.ToBase64String(bytes)
         End If

@@ -68,7 +68,7 @@ Public Class Envio
         ' ServicePointManager.SecurityProtocol is process-wide. The value stays for every later
         ' connection in the process, including other states, and is never restored.
         If uf = SiglaUf.GO Or uf = SiglaUf.AC Or uf = SiglaUf.RN Or uf = SiglaUf.PB Or uf = SiglaUf.AL Or uf = SiglaUf.AP Or uf = SiglaUf.DF Or uf = SiglaUf.ES Or uf = SiglaUf.PI Or uf = SiglaUf.RJ Or uf = SiglaUf.RR Or uf = SiglaUf.RO Or uf = SiglaUf.SE Or uf = SiglaUf.TO Or uf = SiglaUf.SP Or uf = SiglaUf.SC Then
-            ServicePointManager.SecurityProtocol = 3072
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         End If
         ws.SoapVersion = SoapProtocolVersion.Soap12
         Dim resultado = ws.nfeAutorizacaoLote(xmlDoc)
@@ -100,15 +100,15 @@ Public Class Envio
         ' DirectCast throws InvalidCastException if Item is not an InformacoesReciboRetorno.
         Dim infRec = DirectCast(lote.Item, InformacoesReciboRetorno)
         rec.nRec = infRec.nRec
-        Dim serialize As MemoryStream = New MemoryStream()
+        Dim stream As MemoryStream = New MemoryStream()
         Dim ser As New XmlSerializer(GetType(ReciboEnvio.ConsultaReciboNFe))
         Dim xmlns As New XmlSerializerNamespaces
         xmlns.Add("", "http://www.portalfiscal.inf.br/nfe")
-        ser.Serialize(serialize, rec, xmlns)
-        serialize.Position = 0
+        ser.Serialize(stream, rec, xmlns)
+        stream.Position = 0
         Dim doc As New XmlDocument()
 
-        doc.Load(serialize)
+        doc.Load(stream)
         Dim usableAddress = RetornarEnderecoServidor(sigla, _TipoAmbiente, Consulta.RetornoRecepcao, Nothing, EmitirNFCe)
         Dim ws As Object
         ' PR uses the Parana service unless this is NF-e in SVCRS contingency. Outside PR, NFC-e
@@ -134,14 +134,14 @@ Public Class Envio
         ws.ClientCertificates.Add(_Certificado)
         ws.SoapVersion = SoapProtocolVersion.Soap12
         Dim resultado = ws.nfeRetAutorizacaoLote(doc)
-        Dim serviceReturn As New XmlSerializer(GetType(ReciboEnvio.RetornoConsultaReciboNFe))
+        Dim serializer As New XmlSerializer(GetType(ReciboEnvio.RetornoConsultaReciboNFe))
         ' Deserializing before saving means a response that does not fit the type throws, and no
         ' file is written.
-        Dim returnAsObj = serviceReturn.Deserialize(New XmlNodeReader(resultado))
+        Dim returnAsObj = serializer.Deserialize(New XmlNodeReader(resultado))
         Dim xmlRet As New XmlDocument()
         xmlRet.AppendChild(xmlRet.CreateXmlDeclaration("1.0", "UTF-8", ""))
-        Dim importNode2 As XmlNode = xmlRet.ImportNode(resultado, True)
-        xmlRet.AppendChild(importNode2)
+        Dim node As XmlNode = xmlRet.ImportNode(resultado, True)
+        xmlRet.AppendChild(node)
         xmlRet.Save(caminhoSalvarRetorno)
         Return returnAsObj
     End Function
@@ -158,15 +158,15 @@ Public Class Envio
         rec.tpAmb = _TipoAmbiente
         Dim infRec = DirectCast(recibo.Item, InformacoesReciboRetorno)
         rec.nRec = infRec.nRec
-        Dim serialize As MemoryStream = New MemoryStream()
+        Dim stream As MemoryStream = New MemoryStream()
         Dim ser As New XmlSerializer(GetType(ReciboEnvio.ConsultaReciboNFe))
         Dim xmlns As New XmlSerializerNamespaces
         xmlns.Add("", "http://www.portalfiscal.inf.br/nfe")
-        ser.Serialize(serialize, rec, xmlns)
-        serialize.Position = 0
+        ser.Serialize(stream, rec, xmlns)
+        stream.Position = 0
         Dim doc As New XmlDocument()
 
-        doc.Load(serialize)
+        doc.Load(stream)
         Dim usableAddress = RetornarEnderecoServidor(sigla, _TipoAmbiente, Consulta.RetornoRecepcao, Nothing, EmitirNFCe)
         Dim ws As Object
         If _TipoEmissao = FormaEmissaoNFe.ContingenciaSVCRS And sigla = SiglaUf.PR And EmitirNFCe = False Then
@@ -181,12 +181,12 @@ Public Class Envio
         ws.ClientCertificates.Add(_Certificado)
         ws.SoapVersion = SoapProtocolVersion.Soap12
         Dim resultado = ws.nfeRetAutorizacaoLote(doc)
-        Dim serviceReturn As New XmlSerializer(GetType(ReciboEnvio.RetornoConsultaReciboNFe))
-        Dim returnAsObj = serviceReturn.Deserialize(New XmlNodeReader(resultado))
+        Dim serializer As New XmlSerializer(GetType(ReciboEnvio.RetornoConsultaReciboNFe))
+        Dim returnAsObj = serializer.Deserialize(New XmlNodeReader(resultado))
         Dim xmlRet As New XmlDocument()
         xmlRet.AppendChild(xmlRet.CreateXmlDeclaration("1.0", "UTF-8", ""))
-        Dim importNode2 As XmlNode = xmlRet.ImportNode(resultado, True)
-        xmlRet.AppendChild(importNode2)
+        Dim node As XmlNode = xmlRet.ImportNode(resultado, True)
+        xmlRet.AppendChild(node)
         xmlRet.Save(caminhoSalvarRetorno)
         Return returnAsObj
     End Function

@@ -45,11 +45,9 @@ Namespace Servicos
             Writer.PageEvent = Events
             Documento.Open()
 
-            ' Go by the face names here: fontBold2 and fontBold are regular Helvetica, and
-            ' fontRegular2 is Helvetica-Bold.
-            Dim fontBold2 As Font = FontFactory.GetFont("Helvetica", 2.5F, Font.NORMAL, BaseColor.BLACK)
-            Dim fontBold = FontFactory.GetFont("Helvetica", 2, Font.NORMAL, BaseColor.BLACK)
-            Dim fontRegular2 As Font = FontFactory.GetFont("Helvetica-Bold", 2.5F, Font.NORMAL, BaseColor.BLACK)
+            Dim fonteCabecalhoItens As Font = FontFactory.GetFont("Helvetica", 2.5F, Font.NORMAL, BaseColor.BLACK)
+            Dim fonteDesconto = FontFactory.GetFont("Helvetica", 2, Font.NORMAL, BaseColor.BLACK)
+            Dim fonteItens As Font = FontFactory.GetFont("Helvetica-Bold", 2.5F, Font.NORMAL, BaseColor.BLACK)
             Dim fonteCorpo As Font = FontFactory.GetFont("Courier", 3, Font.NORMAL, BaseColor.BLACK)
             Dim fontCodigoBarras As Font = FontFactory.GetFont("Courier", 2.9, Font.NORMAL, BaseColor.BLACK)
             Dim fonteCorpoBold As Font = FontFactory.GetFont("Courier-Bold", 3, Font.NORMAL, BaseColor.BLACK)
@@ -69,7 +67,7 @@ Namespace Servicos
 
             celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.emit.xNome, fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_LEFT
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             ' Spanning both columns puts the name on its own row, so CNPJ and IE share the
             ' following row.
@@ -78,13 +76,13 @@ Namespace Servicos
 
             celula = New PdfPCell(New Phrase(String.Format("CNPJ: {0}", NFe.InformacoesNfe.emit.Item), fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_LEFT
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             t0.AddCell(celula)
 
             celula = New PdfPCell(New Phrase(String.Format("IE: {0}", NFe.InformacoesNfe.emit.IE), fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_LEFT
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             t0.AddCell(celula)
 
@@ -109,7 +107,7 @@ Namespace Servicos
 
             celula = New PdfPCell(New Phrase("DANFE NFC-e - Documento Auxiliar da Nota Fiscal de Consumidor Eletrônica", fonteCorpoBold))
             celula.HorizontalAlignment = Element.ALIGN_CENTER
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 1
             t1.AddCell(celula)
 
@@ -128,42 +126,42 @@ Namespace Servicos
             ' so Descricao gets about 38% of the width.
             t2.SetWidths(New Single() {1.3, 4.3, 1.5, 1, 1.6, 1.6})
 
-            celula = New PdfPCell(New Phrase("Codigo", fontBold2))
+            celula = New PdfPCell(New Phrase("Codigo", fonteCabecalhoItens))
             celula.HorizontalAlignment = Element.ALIGN_LEFT
             celula.Border = PdfPCell.BOTTOM_BORDER
             celula.BorderWidth = 0.1
             celula.Padding = 0.5
             t2.AddCell(celula)
 
-            celula = New PdfPCell(New Phrase("Descricao", fontBold2))
+            celula = New PdfPCell(New Phrase("Descricao", fonteCabecalhoItens))
             celula.HorizontalAlignment = Element.ALIGN_LEFT
             celula.Border = PdfPCell.BOTTOM_BORDER
             celula.BorderWidth = 0.1
             celula.Padding = 0.5
             t2.AddCell(celula)
 
-            celula = New PdfPCell(New Phrase("Qtd", fontBold2))
+            celula = New PdfPCell(New Phrase("Qtd", fonteCabecalhoItens))
             celula.HorizontalAlignment = Element.ALIGN_RIGHT
             celula.Border = PdfPCell.BOTTOM_BORDER
             celula.BorderWidth = 0.1
             celula.Padding = 0.5
             t2.AddCell(celula)
 
-            celula = New PdfPCell(New Phrase("Un", fontBold2))
+            celula = New PdfPCell(New Phrase("Un", fonteCabecalhoItens))
             celula.HorizontalAlignment = Element.ALIGN_LEFT
             celula.Border = PdfPCell.BOTTOM_BORDER
             celula.BorderWidth = 0.1
             celula.Padding = 0.5
             t2.AddCell(celula)
 
-            celula = New PdfPCell(New Phrase("Vl Unit", fontBold2))
+            celula = New PdfPCell(New Phrase("Vl Unit", fonteCabecalhoItens))
             celula.HorizontalAlignment = Element.ALIGN_RIGHT
             celula.Border = PdfPCell.BOTTOM_BORDER
             celula.BorderWidth = 0.1
             celula.Padding = 0.5
             t2.AddCell(celula)
 
-            celula = New PdfPCell(New Phrase("Vl Total", fontBold2))
+            celula = New PdfPCell(New Phrase("Vl Total", fonteCabecalhoItens))
             celula.HorizontalAlignment = Element.ALIGN_RIGHT
             celula.Border = PdfPCell.BOTTOM_BORDER
             celula.BorderWidth = 0.1
@@ -175,27 +173,27 @@ Namespace Servicos
             ' det must not be Nothing. An empty array leaves only the header row.
             For i As Integer = 0 To NFe.InformacoesNfe.det.Length - 1
 
-                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.cProd, fontRegular2))
+                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.cProd, fonteItens))
                 celula.HorizontalAlignment = Element.ALIGN_LEFT
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t2.AddCell(celula)
 
-                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.xProd, fontRegular2))
+                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.xProd, fonteItens))
                 celula.HorizontalAlignment = Element.ALIGN_LEFT
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t2.AddCell(celula)
 
-                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.qCom, fontRegular2))
+                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.qCom, fonteItens))
                 celula.HorizontalAlignment = Element.ALIGN_RIGHT
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t2.AddCell(celula)
 
-                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.uCom, fontRegular2))
+                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.uCom, fonteItens))
                 celula.HorizontalAlignment = Element.ALIGN_LEFT
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t2.AddCell(celula)
 
@@ -203,23 +201,23 @@ Namespace Servicos
                 ' culture, whatever the machine's. AwayFromZero rounds 2.345 to 2.35, where the
                 ' default banker's rounding would give 2.34.
                 Dim vl_unit As Decimal = Decimal.Parse(NFe.InformacoesNfe.det(i).prod.vUnCom, Globalization.CultureInfo.InvariantCulture)
-                celula = New PdfPCell(New Phrase(Decimal.Round(vl_unit, 2, MidpointRounding.AwayFromZero), fontRegular2))
+                celula = New PdfPCell(New Phrase(Decimal.Round(vl_unit, 2, MidpointRounding.AwayFromZero), fonteItens))
                 celula.HorizontalAlignment = Element.ALIGN_RIGHT
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t2.AddCell(celula)
 
-                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.vProd, fontRegular2))
+                celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.det(i).prod.vProd, fonteItens))
                 celula.HorizontalAlignment = Element.ALIGN_RIGHT
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t2.AddCell(celula)
 
                 If NFe.InformacoesNfe.det(i).prod.vDesc > 0 Then
 
-                    celula = New PdfPCell(New Phrase("Desconto sobre o item", fontBold))
+                    celula = New PdfPCell(New Phrase("Desconto sobre o item", fonteDesconto))
                     celula.HorizontalAlignment = Element.ALIGN_LEFT
-                    celula.Border = 0
+                    celula.Border = PdfPCell.NO_BORDER
                     celula.Padding = 0.5
                     ' Five spanned columns plus the value cell fill all six columns of t2, so the
                     ' next item starts on a fresh row.
@@ -231,9 +229,9 @@ Namespace Servicos
                     ' needs the same comma-decimal culture as above. It is negated only for
                     ' display, for example "1.50" prints as -1,50 under pt-BR.
                     vDesc = NFe.InformacoesNfe.det(i).prod.vDesc.Replace(".", ",") * -1
-                    celula = New PdfPCell(New Phrase(vDesc.ToString("N2"), fontBold))
+                    celula = New PdfPCell(New Phrase(vDesc.ToString("N2"), fonteDesconto))
                     celula.HorizontalAlignment = Element.ALIGN_RIGHT
-                    celula.Border = 0
+                    celula.Border = PdfPCell.NO_BORDER
                     celula.Padding = 0.5
                     t2.AddCell(celula)
 
@@ -268,12 +266,12 @@ Namespace Servicos
 
                 celula = New PdfPCell(New Phrase("DESCONTO", fonteCorpo))
                 celula.HorizontalAlignment = Element.ALIGN_LEFT
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t3.AddCell(celula)
                 celula = New PdfPCell(New Phrase(totalDesconto.ToString("N2"), fonteCorpo))
                 celula.HorizontalAlignment = Element.ALIGN_RIGHT
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t3.AddCell(celula)
 
@@ -282,24 +280,24 @@ Namespace Servicos
 
             celula = New PdfPCell(New Phrase("Valor Total R$", fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_LEFT
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             t3.AddCell(celula)
             celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.total.ICMSTot.vNF, fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_RIGHT
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             t3.AddCell(celula)
 
             celula = New PdfPCell(New Phrase("FORMA PAGAMENTO", fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_LEFT
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             celula.PaddingTop = 1
             t3.AddCell(celula)
             celula = New PdfPCell(New Phrase("VALOR PAGO R$", fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_RIGHT
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             celula.PaddingTop = 1
             t3.AddCell(celula)
@@ -317,7 +315,7 @@ Namespace Servicos
                     ' test compares against Last, so a repeated equal item would also get the
                     ' rule.
                     If Not item.Equals(NFe.InformacoesNfe.pag.Last) Then
-                        celula.Border = 0
+                        celula.Border = PdfPCell.NO_BORDER
                     Else
                         celula.Border = PdfPCell.BOTTOM_BORDER
                     End If
@@ -328,7 +326,7 @@ Namespace Servicos
                     celula.HorizontalAlignment = Element.ALIGN_RIGHT
                     celula.Padding = 0.5
                     If Not item.Equals(NFe.InformacoesNfe.pag.Last) Then
-                        celula.Border = 0
+                        celula.Border = PdfPCell.NO_BORDER
                     Else
                         celula.Border = PdfPCell.BOTTOM_BORDER
                     End If
@@ -338,7 +336,7 @@ Namespace Servicos
                 Next
             End If
 
-            celula = New PdfPCell(New Phrase("Informação dos tributos totais incidentes (Lei Federal 12.471/2012)", fontRegular2))
+            celula = New PdfPCell(New Phrase("Informação dos tributos totais incidentes (Lei Federal 12.471/2012)", fonteItens))
             celula.HorizontalAlignment = Element.ALIGN_LEFT
             celula.Padding = 1
             celula.Border = PdfPCell.BOTTOM_BORDER
@@ -374,7 +372,7 @@ Namespace Servicos
 
                 celula = New PdfPCell(New Phrase("EMITIDA EM AMBIENTE DE HOMOLOGAÇÃO – SEM VALOR FISCAl", fonteCorpo))
                 celula.HorizontalAlignment = Element.ALIGN_CENTER
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t4.AddCell(celula)
 
@@ -389,7 +387,7 @@ Namespace Servicos
                                                       dhEmi)
             celula = New PdfPCell(New Phrase(dataEmissao, fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_CENTER
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             t4.AddCell(celula)
 
@@ -406,20 +404,20 @@ Namespace Servicos
             End If
 
             celula.HorizontalAlignment = Element.ALIGN_CENTER
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             t4.AddCell(celula)
 
             celula = New PdfPCell(New Phrase("CHAVE DE ACESSO", fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_CENTER
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             t4.AddCell(celula)
 
             ' Removing "NFe" from Id leaves the access key digits.
             celula = New PdfPCell(New Phrase(NFe.InformacoesNfe.Id.Replace("NFe", ""), fontCodigoBarras))
             celula.HorizontalAlignment = Element.ALIGN_CENTER
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.3
             celula.Border = PdfPCell.BOTTOM_BORDER
             celula.BorderWidth = 0.1
@@ -432,7 +430,7 @@ Namespace Servicos
 
                 celula = New PdfPCell(New Phrase("CONSUMIDOR", fonteCorpo))
                 celula.HorizontalAlignment = Element.ALIGN_CENTER
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t5.AddCell(celula)
 
@@ -441,7 +439,7 @@ Namespace Servicos
                 Dim xnomeDest As String = String.Format("{0}: {1} - {2}", NFe.InformacoesNfe.dest.ItemElementName, NFe.InformacoesNfe.dest.Item, NFe.InformacoesNfe.dest.xNome)
                 celula = New PdfPCell(New Phrase(xnomeDest, fonteCorpo))
                 celula.HorizontalAlignment = Element.ALIGN_CENTER
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 t5.AddCell(celula)
 
@@ -455,7 +453,7 @@ Namespace Servicos
 
                     celula = New PdfPCell(New Phrase(xLogDest, fonteCorpo))
                     celula.HorizontalAlignment = Element.ALIGN_CENTER
-                    celula.Border = 0
+                    celula.Border = PdfPCell.NO_BORDER
                     celula.Padding = 0.5
                     celula.Border = PdfPCell.BOTTOM_BORDER
                     celula.BorderWidth = 0.1
@@ -467,7 +465,7 @@ Namespace Servicos
 
                 celula = New PdfPCell(New Phrase("Consumidor não Informado", fonteCorpo))
                 celula.HorizontalAlignment = Element.ALIGN_CENTER
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.Padding = 0.5
                 celula.Border = PdfPCell.BOTTOM_BORDER
                 celula.BorderWidth = 0.1
@@ -477,7 +475,7 @@ Namespace Servicos
 
             celula = New PdfPCell(New Phrase("Consulta via leitor de QR Code", fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_CENTER
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             t5.AddCell(celula)
 
@@ -490,7 +488,7 @@ Namespace Servicos
                 ' Scaling to 80% keeps the code inside the narrow page.
                 NFCeImage.ScalePercent(80)
                 celula = New PdfPCell(NFCeImage)
-                celula.Border = 0
+                celula.Border = PdfPCell.NO_BORDER
                 celula.HorizontalAlignment = Element.ALIGN_CENTER
                 celula.Padding = 0
                 t5.AddCell(celula)
@@ -503,7 +501,7 @@ Namespace Servicos
                                                     CDate(notaProcessada.protNFe.infProt.dhRecbto))
             celula = New PdfPCell(New Phrase(protocolo, fonteCorpo))
             celula.HorizontalAlignment = Element.ALIGN_CENTER
-            celula.Border = 0
+            celula.Border = PdfPCell.NO_BORDER
             celula.Padding = 0.5
             t5.AddCell(celula)
 
@@ -521,13 +519,13 @@ Namespace Servicos
 
         Private Function GerarQrCode(ByVal nfe As NotaProcessada.NFeProcessada,
                                      ByVal isHomologacao As Boolean,
-                                     ByVal sigraEstado As Integer,
+                                     ByVal siglaEstado As Integer,
                                      ByVal CodigoSegurancaNFCeHomologacao As String,
                                      ByVal CodigoSegurancaNFCeProducao As String,
                                      ByVal DigestValue As String) As String
 
             ' The base address depends on the state code and the environment flag.
-            Dim url As String = UrlConsultaNFCe.UrlConsulta(sigraEstado, isHomologacao)
+            Dim url As String = UrlConsultaNFCe.UrlConsulta(siglaEstado, isHomologacao)
             Dim strParaConsulta As String = ""
             Dim strQrCode As String = ""
 
