@@ -195,9 +195,7 @@ Public Class CTeEvento
             ' The same certificate authenticates the TLS connection.
             oServico.ClientCertificates.Add(certificado)
 
-            Dim xRet As XmlNode = oServico.cteRecepcaoEvento(xEnv)
-
-            Return xRet
+            Return oServico.cteRecepcaoEvento(xEnv)
         Catch ex As Exception
             Throw ex
         End Try

@@ -91,13 +91,13 @@ Namespace Servicos
       If File.Exists(caminhoSalvarRecibo) Then File.Delete(caminhoSalvarRecibo)
 
       '* Instanciamos a classe de serialização do XML
-      Dim cancelamentoNFeLeiraute As New CancelamentoNFe
+      Dim cancelamentoNFeLeiaute As New CancelamentoNFe
       '* Configuramos o objeto de serialização XML
-      cancelamentoNFeLeiraute.infCanc = informacoesCancelamento
-      cancelamentoNFeLeiraute.versao = "2.00"
+      cancelamentoNFeLeiaute.infCanc = informacoesCancelamento
+      cancelamentoNFeLeiaute.versao = "2.00"
 
       '* Declaramos o  XmlSerialier do tipo CancelamentoNFe
-      Dim xmlAtorizacao As New System.Xml.Serialization.XmlSerializer(GetType(CancelamentoNFe))
+      Dim serializadorCancelamento As New System.Xml.Serialization.XmlSerializer(GetType(CancelamentoNFe))
       Dim memoryStream As New MemoryStream
 
       '* ADICIONAMOS OS NAMESPACES NO XML, RESOLVENDO A QUESTÃO DO ns1
@@ -106,7 +106,7 @@ Namespace Servicos
       ' and xsd declarations.
       xmlNameSpace.Add("", "http://www.portalfiscal.inf.br/nfe")
 
-      xmlAtorizacao.Serialize(memoryStream, cancelamentoNFeLeiraute, xmlNameSpace)
+      serializadorCancelamento.Serialize(memoryStream, cancelamentoNFeLeiaute, xmlNameSpace)
 
       ' Rewind after Serialize, otherwise Load reads from the end and finds no root element.
       memoryStream.Position = 0
@@ -124,18 +124,18 @@ Namespace Servicos
       Dim enderecoWebService As String = Core.Servidores.RetornarEnderecoServidor(siglaUf, _TipoAmbiente, Consulta.Cancelamento, , isNFCe)
 
       '* Criamos o objeto que fará a chamada  do webservice de cancelamento
-      Dim cancelamstoWS As New Galnerel.NFe.cancelamento.br.gov.fazenda.sefaz.www.NfeCancelamento2(enderecoWebService)
+      Dim cancelamentoWS As New Galnerel.NFe.cancelamento.br.gov.fazenda.sefaz.www.NfeCancelamento2(enderecoWebService)
 
       '* Configuramos o cabeçalho da nota
-      cancelamstoWS.nfeCabecMsgValue = New Galnerel.NFe.cancelamento.br.gov.fazenda.sefaz.www.nfeCabecMsg
+      cancelamentoWS.nfeCabecMsgValue = New Galnerel.NFe.cancelamento.br.gov.fazenda.sefaz.www.nfeCabecMsg
       ' cUF takes the underlying integer of the SiglaUf member as is.
-      cancelamstoWS.nfeCabecMsgValue.cUF = CInt(siglaUf)
+      cancelamentoWS.nfeCabecMsgValue.cUF = CInt(siglaUf)
       '* Definimos a versão do leiaute
-      cancelamstoWS.nfeCabecMsgValue.versaoDados = "2.00"
+      cancelamentoWS.nfeCabecMsgValue.versaoDados = "2.00"
 
       '* Adiciona o certificado ao objeto de chamada do cancelamento
-      cancelamstoWS.ClientCertificates.Add(_Certificado)
-      Dim retorno As XmlNode = cancelamstoWS.nfeCancelamentoNF2(xmlFilhoAssinado)
+      cancelamentoWS.ClientCertificates.Add(_Certificado)
+      Dim retorno As XmlNode = cancelamentoWS.nfeCancelamentoNF2(xmlFilhoAssinado)
 
       '* lemos o xml de retorno e carregamos no objeto RetornoCancelamentoNFe
       Dim xmlRet As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(RetornoCancelamentoNFe))
@@ -269,7 +269,7 @@ Namespace Servicos
       Dim xmlDeserializador As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(CancelamentoPorEvento.TRetEnvEvento))
       ' Deserialized before the receipt is saved, so a response not matching TRetEnvEvento throws
       ' and no receipt file is written.
-      Dim cartaRetorno As CancelamentoPorEvento.TRetEnvEvento = DirectCast(xmlDeserializador.Deserialize(New XmlNodeReader(retorno)), CancelamentoPorEvento.TRetEnvEvento)
+      Dim retornoEvento As CancelamentoPorEvento.TRetEnvEvento = DirectCast(xmlDeserializador.Deserialize(New XmlNodeReader(retorno)), CancelamentoPorEvento.TRetEnvEvento)
 
       '* agrupa e salva o cancelamento 
       Dim xmlProcEventoDoc As New XmlDocument
@@ -290,7 +290,7 @@ Namespace Servicos
       xmlProcEventoDoc.AppendChild(xmlProcEvento)
       ' Saved for any response that deserializes, whatever status it carries.
       xmlProcEventoDoc.Save(caminhoParaSalvar)
-      Return cartaRetorno
+      Return retornoEvento
 
     End Function
 

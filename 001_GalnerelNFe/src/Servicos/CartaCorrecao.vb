@@ -186,9 +186,7 @@ Namespace Servicos
 
       '* Deserializamos o retorno para xml
       Dim xmlDeserializador As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(CartaCorrecaoEletronica.TRetEnvEvento))
-      Dim cartaRetorno As CartaCorrecaoEletronica.TRetEnvEvento = DirectCast(xmlDeserializador.Deserialize(New XmlNodeReader(retorno)), CartaCorrecaoEletronica.TRetEnvEvento)
-
-      Return cartaRetorno
+      Return DirectCast(xmlDeserializador.Deserialize(New XmlNodeReader(retorno)), CartaCorrecaoEletronica.TRetEnvEvento)
 
     End Function
   End Class

@@ -61,15 +61,13 @@ Namespace Servicos
                     Document = "       <IE>" & Doc & "</IE>"
             End Select
 
-            Dim menssagem = ("<?xml version=""1.0"" encoding=""utf-8""?>" & _
+            Return ("<?xml version=""1.0"" encoding=""utf-8""?>" & _
             "<ConsCad xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""2.00"">" & _
             "   <infCons>" & _
             "       <xServ>CONS-CAD</xServ>" & _
             "       <UF>" & Estado.ToString & "</UF>" & Document & _
             "   </infCons>" & _
             "</ConsCad>")
-
-            Return menssagem
 
         End Function
 
@@ -97,24 +95,24 @@ Namespace Servicos
                     ws2.ClientCertificates.Add(_Certificado)
                     nodeResult = ws2.consultaCadastro2(document)
                 Else
-                    Dim _ws = New consultaCadastro4.CadConsultaCadastro4(endereco)
-                    _ws.ClientCertificates.Add(_Certificado)
+                    Dim ws4 = New consultaCadastro4.CadConsultaCadastro4(endereco)
+                    ws4.ClientCertificates.Add(_Certificado)
                     ' SecurityProtocol is process-wide, so this also affects every later
                     ' connection the process opens. It must be set before the call.
                     System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-                    nodeResult = _ws.consultaCadastro(document)
+                    nodeResult = ws4.consultaCadastro(document)
                 End If
 
                 'Quando a Node tem mais de um elemento com o mesmo valor (Nome ou Namespace), overide nos valores de determinada propriedade.
                 'Para contornar o problema, Utiliza-se a o método deserialize mais atrasado do que o normal.
 
                 Dim serializer As XmlSerializer = New XmlSerializer(GetType(RetornoCadastro.RetornoConsultaCadastro))
-                Dim NFeCloneXml = serializer.Deserialize(New XmlNodeReader(nodeResult))
+                Dim retornoConsulta = serializer.Deserialize(New XmlNodeReader(nodeResult))
 
 
                 ' Item1 is Nothing on success and Item2 is Nothing on failure; exactly one of them
                 ' is filled.
-                Return New Tuple(Of String, RetornoCadastro.RetornoConsultaCadastro)(Nothing, NFeCloneXml)
+                Return New Tuple(Of String, RetornoCadastro.RetornoConsultaCadastro)(Nothing, retornoConsulta)
 
             Catch ex As Exception
 

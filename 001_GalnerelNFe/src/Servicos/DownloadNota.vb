@@ -99,11 +99,11 @@ Public Class DownloadNota
         ' The request file must contain a downloadNFe element. The saved file holds that element
         ' followed by the response, both inside retDownloadNFe.
         Dim newElemDown = xmlDoc.GetElementsByTagName("downloadNFe")
-        Dim importNode2 = xmlRet.ImportNode(newElemDown.Item(0), True)
+        Dim noDownload = xmlRet.ImportNode(newElemDown.Item(0), True)
 
-        Dim importNode As XmlNode = xmlRet.ImportNode(resultado, True)
-        newElemRet.AppendChild(importNode2)
-        newElemRet.AppendChild(importNode)
+        Dim noRetorno As XmlNode = xmlRet.ImportNode(resultado, True)
+        newElemRet.AppendChild(noDownload)
+        newElemRet.AppendChild(noRetorno)
         xmlRet.AppendChild(newElemRet)
         xmlRet.Save(SavePath)
         Dim serialize = New XmlSerializer(GetType(DownloadNotaEletronica.TRetDownloadNFe))

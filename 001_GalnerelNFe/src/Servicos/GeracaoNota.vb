@@ -133,28 +133,28 @@ Namespace Servicos
             enviNfe.versao = "4.00"
             enviNfe.NFe = notas
 
-            Dim m As New MemoryStream
+            Dim stream As New MemoryStream
 
             Dim ns As New XmlSerializerNamespaces
             ns.Add("", "http://www.portalfiscal.inf.br/nfe")
-            xmlEnvio.Serialize(m, enviNfe, ns)
+            xmlEnvio.Serialize(stream, enviNfe, ns)
 
-            m.Position = 0
-            Dim lrDoc As New XmlDocument
-            lrDoc.Load(m)
+            stream.Position = 0
+            Dim xmlDoc As New XmlDocument
+            xmlDoc.Load(stream)
 
             ' Each NFe gets its own namespace declaration, so the element carries the namespace
             ' itself when saved and signed, not only through the root.
-            Dim nodes As XmlNodeList = lrDoc.GetElementsByTagName("NFe")
+            Dim nodes As XmlNodeList = xmlDoc.GetElementsByTagName("NFe")
 
             For Each no As XmlNode In nodes
-                Dim attr As XmlAttribute = lrDoc.CreateAttribute("xmlns")
+                Dim attr As XmlAttribute = xmlDoc.CreateAttribute("xmlns")
                 attr.Value = "http://www.portalfiscal.inf.br/nfe"
                 no.Attributes.Append(attr)
             Next
 
             Using sw As New FullEndingXmlTextWritter(caminhoSalvar, System.Text.Encoding.UTF8)
-                lrDoc.Save(sw)
+                xmlDoc.Save(sw)
                 sw.Close()
             End Using
 
@@ -238,10 +238,10 @@ Namespace Servicos
                                 query, _
                                 If(isHomologacao, CodigoSegurancaNFCeHomologacao, CodigoSegurancaNFCeProducao)).ToUpper()
 
-            Dim sig As String = getSHA1Hash(texto).ToUpper()
+            Dim hash As String = getSHA1Hash(texto).ToUpper()
 
             ' Result looks like "<url>?p=3519…|2|2|1|<40 uppercase hex digits>".
-            url = String.Format("{0}?p={1}|{2}", url, query, sig)
+            url = String.Format("{0}?p={1}|{2}", url, query, hash)
 
             Return url
         End Function
@@ -276,17 +276,17 @@ Namespace Servicos
 
             xmlEnvio = New XmlSerializer(GetType(NotaFiscalEletronica))
 
-            Dim m As New MemoryStream
+            Dim stream As New MemoryStream
 
-            xmlEnvio.Serialize(m, notaEletronica)
+            xmlEnvio.Serialize(stream, notaEletronica)
 
-            m.Position = 0
+            stream.Position = 0
 
-            Dim lrDoc As New XmlDocument
-            lrDoc.Load(m)
+            Dim xmlDoc As New XmlDocument
+            xmlDoc.Load(stream)
 
             Using sw As New FullEndingXmlTextWritter(caminhoSalvar, System.Text.Encoding.UTF8)
-                lrDoc.Save(sw)
+                xmlDoc.Save(sw)
                 sw.Close()
             End Using
 

@@ -82,13 +82,13 @@ Namespace Servicos
 
             xmlDocumentoInutilizacao = assinatura.AssinarNota(xmlSerializado.GetElementsByTagName("inutNFe").Item(0), xmlSerializado.GetElementsByTagName("infInut").Item(0))
 
-            Dim ambiente As String = Servidores.RetornarEnderecoServidor(informacoesNota.cUF, _TipoAmbiente, Consulta.Inutilizacao, , False)
+            Dim enderecoServidor As String = Servidores.RetornarEnderecoServidor(informacoesNota.cUF, _TipoAmbiente, Consulta.Inutilizacao, , False)
 
-            Dim nota = New br.gov.rs.sefazrs.nfe1.NFeInutilizacao4(ambiente)
+            Dim servicoInutilizacao = New br.gov.rs.sefazrs.nfe1.NFeInutilizacao4(enderecoServidor)
             ' The same certificate is presented to the server as the TLS client certificate.
-            nota.ClientCertificates.Add(_Certificado)
+            servicoInutilizacao.ClientCertificates.Add(_Certificado)
 
-            Dim xmlRetornoSefaz As XmlNode = nota.nfeInutilizacaoNF(xmlDocumentoInutilizacao)
+            Dim xmlRetornoSefaz As XmlNode = servicoInutilizacao.nfeInutilizacaoNF(xmlDocumentoInutilizacao)
 
             Dim serializadorRetorno = New XmlSerializer(GetType(NFe.Inutilizacao.RetornoInutilizacaoNFe))
             Return DirectCast(serializadorRetorno.Deserialize(New XmlNodeReader(xmlRetornoSefaz)), NFe.Inutilizacao.RetornoInutilizacaoNFe)
@@ -133,12 +133,12 @@ Namespace Servicos
             xmlSolicitacao.AppendChild(xmlSolicitacao.ImportNode(xmlDocumentoInutilizacao, True))
             xmlSolicitacao.Save(caminhoSalvarSolicitacao)
 
-            Dim ambiente As String = Servidores.RetornarEnderecoServidor(informacoesNota.cUF, _TipoAmbiente, Consulta.Inutilizacao, , emitirNFCe)
+            Dim enderecoServidor As String = Servidores.RetornarEnderecoServidor(informacoesNota.cUF, _TipoAmbiente, Consulta.Inutilizacao, , emitirNFCe)
 
-            Dim nota = New br.gov.rs.sefazrs.nfe1.NFeInutilizacao4(ambiente)
-            nota.ClientCertificates.Add(_Certificado)
+            Dim servicoInutilizacao = New br.gov.rs.sefazrs.nfe1.NFeInutilizacao4(enderecoServidor)
+            servicoInutilizacao.ClientCertificates.Add(_Certificado)
 
-            Dim xmlRetornoSefaz As XmlNode = nota.nfeInutilizacaoNF(xmlDocumentoInutilizacao)
+            Dim xmlRetornoSefaz As XmlNode = servicoInutilizacao.nfeInutilizacaoNF(xmlDocumentoInutilizacao)
 
             Dim serializadorRetorno = New XmlSerializer(GetType(NFe.Inutilizacao.RetornoInutilizacaoNFe))
             ' The reply is decoded before it is saved. A reply that fails to deserialize throws

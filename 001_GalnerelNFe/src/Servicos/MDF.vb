@@ -186,13 +186,10 @@ Namespace Servicos
                 recepcao.mdfeCabecMsgValue.versaoDados = "1.00"
                 Dim retorno As Object = recepcao.mdfeRecepcaoLote(xml)
 
-                'Recuperando o retorno do WebService
-                Dim retWS = retorno
-
                 Dim doc As New XmlDocument()
                 ' Copies the response into its own document so the saved file holds only the
                 ' response element.
-                doc.LoadXml(retWS.OuterXml)
+                doc.LoadXml(retorno.OuterXml)
 
                 If System.IO.File.Exists(caminhoSalvar) Then
                     System.IO.File.Delete(caminhoSalvar)
@@ -203,7 +200,7 @@ Namespace Servicos
                 doc.Save(caminhoSalvar)
 
                 'Desserializando o resultado obtido
-                Return CType(New XmlSerializer(GetType(RetornoEnvioMDFe)).Deserialize(New XmlNodeReader(retWS)), RetornoEnvioMDFe)
+                Return CType(New XmlSerializer(GetType(RetornoEnvioMDFe)).Deserialize(New XmlNodeReader(retorno)), RetornoEnvioMDFe)
 
             Catch ex As Exception
                 Throw ex
@@ -233,11 +230,11 @@ Namespace Servicos
                 xsE.Serialize(ms, rec, nsE)
 
                 ms.Position = 0
-                Dim xmlNota As New Xml.XmlDocument
-                xmlNota.Load(ms)
+                Dim xmlConsulta As New Xml.XmlDocument
+                xmlConsulta.Load(ms)
 
-                If xmlNota.FirstChild.NodeType = Xml.XmlNodeType.XmlDeclaration Then
-                    CType(xmlNota.FirstChild, XmlDeclaration).Encoding = "UTF-8"
+                If xmlConsulta.FirstChild.NodeType = Xml.XmlNodeType.XmlDeclaration Then
+                    CType(xmlConsulta.FirstChild, XmlDeclaration).Encoding = "UTF-8"
                 End If
 
                 If System.IO.File.Exists(caminhoSalvar) Then
@@ -245,7 +242,7 @@ Namespace Servicos
                 End If
 
                 Using txt As New FullEndingXmlTextWritter(caminhoSalvar, Encoding.UTF8)
-                    xmlNota.Save(txt)
+                    xmlConsulta.Save(txt)
                     txt.Close()
                 End Using
             Catch ex As Exception
@@ -266,30 +263,27 @@ Namespace Servicos
                 VerificaCertificado()
 
                 ' Late-bound like the client in EnviarMDFe.
-                Dim recibo As Object
+                Dim retRecepcao As Object
                 If _TipoAmbiente <> Galnerel.NFe.MDFe.TAmb.Homologacao Then
-                    recibo = New wsMDFeRetRecepcao.MDFeRetRecepcao()
-                    recibo.mdfeCabecMsgValue = New wsMDFeRetRecepcao.mdfeCabecMsg()
+                    retRecepcao = New wsMDFeRetRecepcao.MDFeRetRecepcao()
+                    retRecepcao.mdfeCabecMsgValue = New wsMDFeRetRecepcao.mdfeCabecMsg()
                 Else
-                    recibo = New br.gov.rs.sefaz.mdfeHRetRecepcao.MDFeRetRecepcao()
-                    recibo.mdfeCabecMsgValue = New br.gov.rs.sefaz.mdfeHRetRecepcao.mdfeCabecMsg()
+                    retRecepcao = New br.gov.rs.sefaz.mdfeHRetRecepcao.MDFeRetRecepcao()
+                    retRecepcao.mdfeCabecMsgValue = New br.gov.rs.sefaz.mdfeHRetRecepcao.mdfeCabecMsg()
                 End If
 
-                recibo.ClientCertificates.Add(_Certificado)
-                recibo.SoapVersion = Web.Services.Protocols.SoapProtocolVersion.Soap12
-                recibo.mdfeCabecMsgValue.cUF = uf
-                recibo.mdfeCabecMsgValue.versaoDados = "1.00"
+                retRecepcao.ClientCertificates.Add(_Certificado)
+                retRecepcao.SoapVersion = Web.Services.Protocols.SoapProtocolVersion.Soap12
+                retRecepcao.mdfeCabecMsgValue.cUF = uf
+                retRecepcao.mdfeCabecMsgValue.versaoDados = "1.00"
 
                 Dim doc As New XmlDocument()
                 doc.Load(caminhoXml)
                 ' The query file is sent exactly as loaded. GerarRecibo produces it.
-                Dim retorno = recibo.mdfeRetRecepcao(doc)
-
-                'Recuperando o retorno do WebService
-                Dim retWS = retorno
+                Dim retorno = retRecepcao.mdfeRetRecepcao(doc)
 
                 Dim docSalvar As New XmlDocument()
-                docSalvar.LoadXml(retWS.OuterXml)
+                docSalvar.LoadXml(retorno.OuterXml)
 
                 If System.IO.File.Exists(caminhoSalvar) Then
                     System.IO.File.Delete(caminhoSalvar)
@@ -300,7 +294,7 @@ Namespace Servicos
                 docSalvar.Save(caminhoSalvar)
 
                 'Desserializando o resultado obtido
-                Return CType(New XmlSerializer(GetType(TRetConsReciMDFe)).Deserialize(New XmlNodeReader(retWS)), TRetConsReciMDFe)
+                Return CType(New XmlSerializer(GetType(TRetConsReciMDFe)).Deserialize(New XmlNodeReader(retorno)), TRetConsReciMDFe)
 
             Catch ex As Exception
                 Throw ex
@@ -467,17 +461,17 @@ Namespace Servicos
         ''' <summary>
         ''' Somente para testes
         ''' </summary>
-        ''' <param name="arq1">evento</param>
-        ''' <param name="arq2">retorno</param>
-        ''' <param name="arq3">procEvento</param>
-        Public Function testar(ByVal arq1 As String, ByVal arq2 As String, ByVal arq3 As String)
+        ''' <param name="caminhoEvento">evento</param>
+        ''' <param name="caminhoRetorno">retorno</param>
+        ''' <param name="caminhoProcEvento">procEvento</param>
+        Public Function testar(ByVal caminhoEvento As String, ByVal caminhoRetorno As String, ByVal caminhoProcEvento As String)
             ' Repeats the procEventoMDFe assembly of EnviarEventoMDFe from files instead of a
             ' service call.
             Dim xml As New XmlDocument()
             Dim retWS As New XmlDocument()
-            xml.Load(arq1)
-            retWS.Load(arq2)
-            ' The cast throws unless the first node of arq2 is the response element. A leading XML
+            xml.Load(caminhoEvento)
+            retWS.Load(caminhoRetorno)
+            ' The cast throws unless the first node of caminhoRetorno is the response element. A leading XML
             ' declaration makes it fail.
             Dim retorno As XmlElement = CType(retWS.ChildNodes(0), XmlElement)
 
@@ -495,11 +489,11 @@ Namespace Servicos
 
             doc.DocumentElement.SetAttribute("versao", "1.00")
 
-            If System.IO.File.Exists(arq3) Then
-                System.IO.File.Delete(arq3)
+            If System.IO.File.Exists(caminhoProcEvento) Then
+                System.IO.File.Delete(caminhoProcEvento)
             End If
 
-            doc.Save(arq3)
+            doc.Save(caminhoProcEvento)
 
             Dim xsE As New XmlSerializer(GetType(TProcEvento))
             Return xsE.Deserialize(New XmlNodeReader(doc))

@@ -64,13 +64,13 @@ Public Class Protocolo
             System.IO.File.Delete(localSalvar)
         End If
 
-        Dim strProt As New NotaProcessada.NFeProcessada
+        Dim nfeProc As New NotaProcessada.NFeProcessada
         ' NF-e layout version, unlike the "1.00" used for MDF-e.
-        strProt.versao = "4.00"
+        nfeProc.versao = "4.00"
 
         'Atribui os valores
-        strProt.protNFe = protocolo
-        strProt.NFe = nota
+        nfeProc.protNFe = protocolo
+        nfeProc.NFe = nota
 
         Dim xsE As New XmlSerializer(GetType(NotaProcessada.NFeProcessada))
 
@@ -79,7 +79,7 @@ Public Class Protocolo
             Dim nsE As New XmlSerializerNamespaces
             ' Makes the nfe namespace the default, so the elements are written without a prefix.
             nsE.Add("", "http://www.portalfiscal.inf.br/nfe")
-            xsE.Serialize(txt, strProt, nsE)
+            xsE.Serialize(txt, nfeProc, nsE)
             txt.Close()
         End Using
 
@@ -99,12 +99,12 @@ Public Class Protocolo
             System.IO.File.Delete(localSalvar)
         End If
 
-        Dim strProt As New NotaProcessada.NFeProcessada
-        strProt.versao = "4.00"
+        Dim nfeProc As New NotaProcessada.NFeProcessada
+        nfeProc.versao = "4.00"
 
         'Atribui os valores
-        strProt.protNFe = protocolo
-        strProt.NFe = Leitura.LerNotaEnvio(caminhoNota)
+        nfeProc.protNFe = protocolo
+        nfeProc.NFe = Leitura.LerNotaEnvio(caminhoNota)
 
         Dim xsE As New XmlSerializer(GetType(NotaProcessada.NFeProcessada))
 
@@ -118,7 +118,7 @@ Public Class Protocolo
             Using fsw As Xml.XmlWriter = Xml.XmlWriter.Create(txt, sw)
                 Dim nsE As New XmlSerializerNamespaces
                 nsE.Add("", "http://www.portalfiscal.inf.br/nfe")
-                xsE.Serialize(fsw, strProt, nsE)
+                xsE.Serialize(fsw, nfeProc, nsE)
                 fsw.Close()
             End Using
 

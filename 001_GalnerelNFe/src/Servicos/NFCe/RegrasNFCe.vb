@@ -266,7 +266,7 @@ Namespace Servicos.NFCe
                 ' × vUnCom 1.3333333333 = 3.9999999999, which rounds to 4.00 and matches vProd
                 ' 4.00.
                 If Round(qCom * vUnCom, 2, MidpointRounding.AwayFromZero) <> vProd Then
-                    resultado.MensagensDeErro.Add("Erro na tag <det nItem=""" & CType(numeroDoItem, String) & """><prod><vProd>: O total de produtos não confere.", "A quantidade comercializada (qCom) vezes o valor unitário (vUnCom) deve ser igual ao total do item (vProd).")
+                    resultado.MensagensDeErro.Add("Erro na tag <det nItem=""" & numeroDoItem & """><prod><vProd>: O total de produtos não confere.", "A quantidade comercializada (qCom) vezes o valor unitário (vUnCom) deve ser igual ao total do item (vProd).")
                 End If
                 ' Product value and discount count only for items flagged as part of the total.
                 ' Freight, insurance and other charges are summed for every item.
@@ -418,7 +418,7 @@ Namespace Servicos.NFCe
 
             If impostoIcms.Item.GetType() Is GetType(TNFeInfNFeDetImpostoICMSICMS20) OrElse impostoIcms.Item.GetType() Is GetType(TNFeInfNFeDetImpostoICMSICMS70) Then
                 If impostoIcms.Item.motDesICMSSpecified AndAlso (vICMS = 0) Then
-                    resultado.MensagensDeErro.Add("O valor do ICMS desonerado deve ser informado. Item número " & CType(nItem, String) & ".", "Ao informar o motDesICMS, o valor do ICMS (vICMS) deve ser maior que zero.")
+                    resultado.MensagensDeErro.Add("O valor do ICMS desonerado deve ser informado. Item número " & nItem & ".", "Ao informar o motDesICMS, o valor do ICMS (vICMS) deve ser maior que zero.")
                 End If
             End If
 
@@ -426,7 +426,7 @@ Namespace Servicos.NFCe
             ' 18.00, a vICMS of 18.01 passes and 18.02 fails.
             If vICMS <> vICMSCalculado Then
                 If Abs(vICMS - vICMSCalculado) > 0.01D Then
-                    resultado.MensagensDeErro.Add("vICMS do item número " & CType(nItem, String) & " não confere.", "O valor de ICMS (vICMS) deve ser igual a alíquota (pICMS) aplicada sobre a base de cálculo (vBC).")
+                    resultado.MensagensDeErro.Add("vICMS do item número " & nItem & " não confere.", "O valor de ICMS (vICMS) deve ser igual a alíquota (pICMS) aplicada sobre a base de cálculo (vBC).")
                 End If
             End If
 
